@@ -33,6 +33,8 @@ Namespace Microsoft.Office.Interop.Word
 
         Public Property ActiveDocument As Document
 
+        Public ReadOnly Property COMAddIns As Office.Core.COMAddIns = New Office.Core.COMAddIns()
+
         ' Word turns some control characters of the text into plain ones; the stand-in's text
         ' holds none of them.
         Public Function CleanString(ByVal [String] As String) As String
@@ -59,6 +61,13 @@ Namespace Microsoft.Office.Interop.Word
             Dim d As New Document(m_app)
             m_list.Add(d)
             d.Activate()
+            Return d
+        End Function
+
+        ' Opens a file that Document.Save wrote.
+        Public Function Open(ByVal FileName As Object) As Document
+            Dim d As Document = Add()
+            d.Load(CStr(FileName))
             Return d
         End Function
 

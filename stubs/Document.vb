@@ -26,6 +26,7 @@ Namespace Microsoft.Office.Interop.Word
         Friend Const FieldBegin As Char = ChrW(19)
         Friend Const FieldSeparator As Char = ChrW(20)
         Friend Const FieldEnd As Char = ChrW(21)
+        Friend Const PictureChar As Char = "/"c
 
         Friend ReadOnly Cells As New List(Of StoryChar)
         Friend ReadOnly BookmarkList As New List(Of Bookmark)
@@ -37,6 +38,8 @@ Namespace Microsoft.Office.Interop.Word
         Private ReadOnly m_window As Window
         Private ReadOnly m_bookmarks As Bookmarks
         Private m_protected As Boolean
+        Friend ReadOnly VariableValues As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Friend ReadOnly Properties As New Office.Core.DocumentProperties()
 
         Friend Sub New(ByVal app As Application)
             m_app = app
@@ -73,6 +76,63 @@ Namespace Microsoft.Office.Interop.Word
             Dim s As Integer = If(Start Is Nothing, 0, CInt(Start))
             Dim e As Integer = If([End] Is Nothing, Cells.Count, CInt([End]))
             Return New Range(Me, s, e)
+        End Function
+
+        Public ReadOnly Property Fields As Fields
+            Get
+                Return New Fields(Me, 0, Cells.Count)
+            End Get
+        End Property
+
+        Public ReadOnly Property Variables As Variables
+            Get
+                Return New Variables(Me)
+            End Get
+        End Property
+
+        ' Reached late-bound, as in Word.
+        Public ReadOnly Property CustomDocumentProperties As Object
+            Get
+                Return Properties
+            End Get
+        End Property
+
+        Public Property FullName As String = ""
+
+        ' The stand-in writes its own RTF whatever the format asked for.
+        Public Sub SaveAs(Optional ByVal FileName As Object = Nothing, Optional ByVal FileFormat As Object = Nothing)
+            If FileName IsNot Nothing Then FullName = CStr(FileName)
+            Save()
+        End Sub
+
+        Public Sub Save()
+            IO.File.WriteAllText(FullName, Rtf.Write(Me, 0, Cells.Count - 1, True), Text.Encoding.ASCII)
+        End Sub
+
+        ' Reads a file that Save wrote into this new document.
+        Friend Sub Load(ByVal fileName As String)
+            FullName = fileName
+            Dim content As RtfContent = Rtf.Read(IO.File.ReadAllText(fileName))
+            For Each kv As KeyValuePair(Of String, String) In content.Variables
+                VariableValues(kv.Key) = kv.Value
+            Next
+            For Each kv As KeyValuePair(Of String, String) In content.Properties
+                Properties.Add(kv.Key, False, Office.Core.MsoDocProperties.msoPropertyTypeString, kv.Value)
+            Next
+            InsertContent(0, content)
+            UndoClear()
+        End Sub
+
+        ' Inserts what a piece of RTF holds at p, with its bookmarks; returns its length.
+        Friend Function InsertContent(ByVal p As Integer, ByVal content As RtfContent) As Integer
+            For Each c As StoryChar In content.Cells
+                If TypeOf c.Tag Is String Then c.Tag = New InlineShape(Me, c, CStr(c.Tag))
+            Next
+            InsertCells(p, content.Cells)
+            For Each m As Tuple(Of String, Integer, Integer) In content.Marks
+                Bookmarks.Add(m.Item1, Range(p + m.Item2, p + m.Item3))
+            Next
+            Return content.Cells.Count
         End Function
 
         Public Sub Activate()

@@ -261,6 +261,55 @@ Namespace Microsoft.Office.Interop.Word
             End Get
         End Property
 
+        Public ReadOnly Property Fields As Fields
+            Get
+                Return New Fields(Doc, m_anchor.S, m_anchor.E)
+            End Get
+        End Property
+
+        Public ReadOnly Property InlineShapes As InlineShapes
+            Get
+                Return New InlineShapes(Me)
+            End Get
+        End Property
+
+        ' Puts the range on the clipboard as the stand-in's RTF, and as plain text.
+        Public Sub Copy()
+            Dim data As New System.Windows.Forms.DataObject()
+            data.SetData(System.Windows.Forms.DataFormats.Rtf, Rtf.Write(Doc, m_anchor.S, m_anchor.E, False))
+            data.SetData(System.Windows.Forms.DataFormats.UnicodeText, Me.Text)
+            System.Windows.Forms.Clipboard.SetDataObject(data, True)
+        End Sub
+
+        ' The clipboard's RTF replaces the range, which then covers it.
+        Public Sub Paste()
+            Dim rtfText As String = CStr(System.Windows.Forms.Clipboard.GetData(System.Windows.Forms.DataFormats.Rtf))
+            Replace(Rtf.Read(rtfText))
+        End Sub
+
+        ' A file that Document.Save wrote replaces the range, which then covers it; with a
+        ' bookmark's name, only what that bookmark holds, the bookmark coming along.
+        Public Sub InsertFile(ByVal FileName As String, Optional ByVal Range As Object = Nothing, Optional ByVal ConfirmConversions As Object = Nothing, Optional ByVal Link As Object = Nothing, Optional ByVal Attachment As Object = Nothing)
+            If Not IO.File.Exists(FileName) Then Throw New System.Runtime.InteropServices.COMException("The file cannot be found: " & FileName)
+            Dim content As RtfContent = Rtf.Read(IO.File.ReadAllText(FileName))
+            Dim name As String = If(TypeOf Range Is String, CStr(Range), "")
+            If name <> "" Then
+                Dim m As Tuple(Of String, Integer, Integer) = content.Marks.FirstOrDefault(Function(x) String.Equals(x.Item1, name, StringComparison.OrdinalIgnoreCase))
+                If m Is Nothing Then Throw New System.Runtime.InteropServices.COMException("The bookmark does not exist: " & name)
+                Dim part As New RtfContent()
+                part.Cells.AddRange(content.Cells.GetRange(m.Item2, m.Item3 - m.Item2))
+                part.Marks.AddRange(content.Marks.Where(Function(x) m.Item2 <= x.Item2 AndAlso x.Item3 <= m.Item3).Select(Function(x) Tuple.Create(x.Item1, x.Item2 - m.Item2, x.Item3 - m.Item2)))
+                content = part
+            End If
+            Replace(content)
+        End Sub
+
+        Private Sub Replace(ByVal content As RtfContent)
+            Dim p As Integer = m_anchor.S
+            Doc.DeleteCells(p, m_anchor.E)
+            SetRange(p, p + Doc.InsertContent(p, content))
+        End Sub
+
         Public ReadOnly Property Find As Find
             Get
                 If m_find Is Nothing Then m_find = New Find(Me)
