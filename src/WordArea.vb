@@ -1052,4 +1052,50 @@ Partial Public MustInherit Class WordArea
     End Property
 
 
+    ''' <summary>The Word range of the area's bookmark.</summary>
+    Public ReadOnly Property Range() As MsWord.Range
+        Get
+            Return Me.IaDoc.GetBmk(Me.BookmarkName).Range
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Marks a new area: its text is cleared unless KeepTextOfNewAreas is set, and its bookmark
+    ''' is named from its type, id and the document id.
+    ''' </summary>
+    Protected Overridable Sub Create(ByVal range As MsWord.Range)
+        If Not KeepTextOfNewAreas Then
+            range.Text = ""
+        End If
+        Me.m_oBookmarkName = New AreaBookmarkName("")
+        Me.m_oBookmarkName.Type = Me.Type
+        Me.m_oBookmarkName.IntAreaID = Me.areaId
+        Me.m_oBookmarkName.DocumentId = Me.IaDoc.Id
+        Me.RestoreArea(range)
+    End Sub
+
+    ''' <summary>Widens the bookmark sBookmarkName, if given, over text inserted at its edge.</summary>
+    Protected Sub AdjustBookmarks(ByVal oRng As MsWord.Range, ByVal sBookmarkName As String, ByVal sIgnoreBookmark As String, ByVal bAdjustOthers As Boolean)
+        If String.IsNullOrEmpty(sBookmarkName) OrElse sBookmarkName = sIgnoreBookmark Then Exit Sub
+        Dim oBmkRange As MsWord.Range = Me.IaDoc.GetBmk(sBookmarkName).Range
+        Me.IaDoc.WordDoc.Bookmarks.Add(sBookmarkName, WordHelper.ToObj(Me.IaDoc.GetRange(Math.Min(oBmkRange.Start, oRng.Start), Math.Max(oBmkRange.End, oRng.End))))
+    End Sub
+
+    ''' <summary>Adds the named bookmarks that a deletion took away again at rng.</summary>
+    Private Sub RecreateBookmarks(ByVal rng As MsWord.Range, ByVal names As ArrayList)
+        For Each sName As String In names
+            If Not Me.IaDoc.WordDoc.Bookmarks.Exists(sName) Then
+                Me.IaDoc.WordDoc.Bookmarks.Add(sName, WordHelper.ToObj(rng))
+            End If
+        Next
+    End Sub
+
+    ''' <summary>Keeps the area's content in the document's memory and takes it out of the text.</summary>
+    Private Sub HideArea()
+        Dim oRng As MsWord.Range = Me.Range
+        Me.IaDoc.HideArea(oRng, Me.Id, Me.BookmarkName)
+        oRng.Text = ""
+        Me.RestoreArea(oRng)
+    End Sub
+
 End Class

@@ -2472,7 +2472,7 @@ Partial Public Class WordDocument
         Get
             Log(SmIaErrorLevel.Info, "GetDocProperty")
             Try
-                Return SmIaWordDocumentProperty.Value(SmIaWordDocumentProperties.Item(sName, Me.WordDoc.CustomDocumentProperties))
+                Return SmIaWordDocumentProperty.get_Value(SmIaWordDocumentProperties.Item(sName, Me.WordDoc.CustomDocumentProperties))
             Catch ex As Exception
             End Try
             Return ""
@@ -2485,7 +2485,7 @@ Partial Public Class WordDocument
 
             End Try
 
-            SmIaWordDocumentProperty.Value(SmIaWordDocumentProperties.Item(sName, Me.WordDoc.CustomDocumentProperties)) = Value
+            SmIaWordDocumentProperty.set_Value(SmIaWordDocumentProperties.Item(sName, Me.WordDoc.CustomDocumentProperties), Value)
 
         End Set
     End Property
@@ -3419,6 +3419,85 @@ Partial Public Class WordDocument
 
             m_oHiddenAreas.Remove(id)
         End If
+    End Sub
+
+    ''' <summary>The main story range start..end, read without hidden text and field codes.</summary>
+    Friend Function GetRange(ByVal iStart As Integer, ByVal iEnd As Integer) As Microsoft.Office.Interop.Word.Range
+        Dim oRng As Microsoft.Office.Interop.Word.Range = mWordDoc.Range(iStart, iEnd)
+        WordHelper.PrepareRange(oRng)
+        Return oRng
+    End Function
+
+    ''' <summary>The bookmark of that name; throws when the document has none.</summary>
+    Friend Function GetBmk(ByVal name As String) As Microsoft.Office.Interop.Word.Bookmark
+        Return mWordDoc.Bookmarks.Item(name)
+    End Function
+
+    ''' <summary>
+    ''' Counterpart of SaveRangeToMemory: pastes DocData over oRange through the clipboard and
+    ''' adds the bookmarks of MetaData at their offsets from the range start. The user's clipboard
+    ''' is put back when bRestoreClipboard is set; the loaded areas get new ids when
+    ''' bSynchronizeAreas is set.
+    ''' </summary>
+    Friend Sub LoadRangeFromMemory(ByVal oRange As Microsoft.Office.Interop.Word.Range, ByVal data As RangeDataElement, ByVal bRestoreClipboard As Boolean, ByVal bSynchronizeAreas As Boolean)
+        Dim savedDataObject As System.Windows.Forms.IDataObject = Nothing
+        If bRestoreClipboard Then
+            savedDataObject = DataObjectSerializer.DataObjectFromClipboard()
+        End If
+        Dim startPos As Integer = oRange.Start
+        If data.DocData Is Nothing Then
+            oRange.Text = ""
+        Else
+            DataObjectSerializer.DataObjectToClipboard(New System.Windows.Forms.DataObject(System.Windows.Forms.DataFormats.Rtf, data.DocData))
+            oRange.Paste()
+        End If
+        If data.MetaData IsNot Nothing Then
+            For Each bmkInfo As BookmarkInfo In data.MetaData
+                If bmkInfo IsNot Nothing Then
+                    mWordDoc.Bookmarks.Add(bmkInfo.Name, GetRange(startPos + bmkInfo.Start, startPos + bmkInfo.End))
+                End If
+            Next
+        End If
+        If bSynchronizeAreas Then
+            Me.SynchronizeAreaBookmarks(oRange, True)
+        End If
+        If savedDataObject IsNot Nothing Then
+            DataObjectSerializer.DataObjectToClipboard(savedDataObject)
+        End If
+    End Sub
+
+    ''' <summary>Splits a dictation area around the areas now inside it (positions are only logged).</summary>
+    Private Function SimpleAreaSplit(ByVal oArea As WordArea, ByVal ParamArray positions() As Integer) As ISplitInfo
+        Log(SmIaErrorLevel.Info, "SimpleAreaSplit " & oArea.Id & " at " & String.Join(",", positions))
+        Return CType(oArea, WordDictationArea).DoSplit(Nothing)
+    End Function
+
+    ''' <summary>
+    ''' The attribute fields in oRng (the whole document for Nothing), keyed by the bookmark name
+    ''' that their packed string starts with; with oAreas only those of its areas.
+    ''' </summary>
+    Private Function GetAreaAttributeFields(ByVal oRng As Microsoft.Office.Interop.Word.Range, ByVal oAreas As System.Collections.Hashtable) As System.Collections.Hashtable
+        Dim oResult As New System.Collections.Hashtable
+        If oRng Is Nothing Then
+            oRng = mWordDoc.Range()
+        End If
+        For Each oFld As Microsoft.Office.Interop.Word.Field In oRng.Fields
+            Dim sName As String = GetEncodedAttributeString(oFld).Split(";"c)(0)
+            If New WordArea.AreaBookmarkName(sName).Valid AndAlso (oAreas Is Nothing OrElse oAreas.ContainsKey(sName)) Then
+                oResult(sName) = oFld
+            End If
+        Next
+        Return oResult
+    End Function
+
+    ''' <summary>Writes the area attributes into fields and the format strings and last area id into properties.</summary>
+    Private Sub PrepareSave()
+        Dim oFields As System.Collections.Hashtable = GetAreaAttributeFields(Nothing, Nothing)
+        For Each oArea As WordArea In Me.AllAreas
+            PersistAreaAttributes(oArea, oFields)
+        Next
+        SaveFormatString()
+        Me.LastAreaId = Me.areaIdCounter
     End Sub
 
 End Class

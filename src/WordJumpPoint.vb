@@ -16,7 +16,7 @@ Imports System.Windows.Forms
 Imports TalleRia.InterActive.Editor.TextInterface
 Imports TalleRia.InterActive.Internal
 Imports TalleRia.InterActive.Editor.TextInterface.AreaType
-Imports Word = Microsoft.Office.Interop.Word
+Imports WordInterop = Microsoft.Office.Interop.Word
 
 Public Class WordJumpPoint
     Inherits WordArea
@@ -84,12 +84,12 @@ Public Class WordJumpPoint
     ''' give one variable. Any exception, including from Integer.Parse on an empty digit group,
     ''' is logged and stops the remaining additions.
     ''' </summary>
-    Friend Shared Sub EnsureDocVariablesExist(ByVal oRng As Word.Range)
+    Friend Shared Sub EnsureDocVariablesExist(ByVal oRng As WordInterop.Range)
 
         Try
             Dim oHT As New Hashtable
             Dim oRX As New Text.RegularExpressions.Regex("(?<Prefix>IA_DV_)(?<Character>\d*)")
-            For Each oFld As Word.Field In GetJPFields(oRng, False)
+            For Each oFld As WordInterop.Field In GetJPFields(oRng, False)
                 Dim oMatch As Text.RegularExpressions.Match = oRX.Match(oFld.Code.Text)
                 If oMatch.Success Then
                     oHT(Integer.Parse(oMatch.Groups("Character").Value)) = 1
@@ -97,7 +97,7 @@ Public Class WordJumpPoint
             Next
 
             For Each afterParenth As Integer In oHT.Keys
-                AddCharacterVariable(Chr(afterParenth), CType(oRng.Parent, Word.Document))
+                AddCharacterVariable(Chr(afterParenth), CType(oRng.Parent, WordInterop.Document))
             Next
 
         Catch ex As Exception
@@ -109,9 +109,9 @@ Public Class WordJumpPoint
     ''' <summary>
     ''' Body fields are always included; bracket fields only when bBodyOnly is False.
     ''' </summary>
-    Friend Shared Function GetJPFields(ByVal oRng As Word.Range, ByVal bBodyOnly As Boolean) As Collection
+    Friend Shared Function GetJPFields(ByVal oRng As WordInterop.Range, ByVal bBodyOnly As Boolean) As Collection
         Dim col As New Collection
-        For Each oField As Word.Field In WordHelper.GetWordFields(oRng)
+        For Each oField As WordInterop.Field In WordHelper.GetWordFields(oRng)
             If IsJPField(oField, True, Not bBodyOnly, Not bBodyOnly) Then
                 col.Add(oField)
             End If
@@ -223,7 +223,7 @@ Public Class WordJumpPoint
                 m_bHasChanged = False
                 Dim iInsertionPos As Integer = Range.Start
                 Dim bFoundOpeningField As Boolean
-                For Each oField As Word.Field In GetJPFields(Range, False)
+                For Each oField As WordInterop.Field In GetJPFields(Range, False)
                     ' Stops on the second iteration, so only the first field sets the
                     ' insertion point.
                     If bFoundOpeningField Then Exit For
@@ -240,7 +240,7 @@ Public Class WordJumpPoint
     ''' One field per character, in order, because AddCharacterField moves oRng past each new
     ''' field; "..." yields three fields on IA_DV_46.
     ''' </summary>
-    Private Sub InsertOriginalBody(ByVal oRng As Word.Range)
+    Private Sub InsertOriginalBody(ByVal oRng As WordInterop.Range)
         For Each chr As Char In OriginalJumpPointBody
             AddCharacterField(chr, oRng)
         Next
@@ -258,19 +258,19 @@ Public Class WordJumpPoint
     Public Sub [GoTo]() Implements IJumpPointArea.[GoTo]
         Using aLog As New SmIaWordDocumentLog(NameOf(WordJumpPoint), NameOf([GoTo]))
             Try
-                Dim oTmpRng As Word.Range = Me.Range.Duplicate
+                Dim oTmpRng As WordInterop.Range = Me.Range.Duplicate
 
                 ' The trailing bracket is dropped first in both cases, which is why collapsing
                 ' to the end lands before "]".
                 If oTmpRng.Characters.Last.Text = "]" Then
-                    oTmpRng.MoveEnd(Word.WdUnits.wdCharacter, -1)
+                    oTmpRng.MoveEnd(WordInterop.WdUnits.wdCharacter, -1)
                 End If
 
                 If HasChanged Then
-                    oTmpRng.Collapse(Word.WdCollapseDirection.wdCollapseEnd)
+                    oTmpRng.Collapse(WordInterop.WdCollapseDirection.wdCollapseEnd)
                 Else
                     If oTmpRng.Characters.First.Text = "[" Then
-                        oTmpRng.MoveStart(Word.WdUnits.wdCharacter, 1)
+                        oTmpRng.MoveStart(WordInterop.WdUnits.wdCharacter, 1)
                     End If
                 End If
                 IaDoc.SelectNoActivate(oTmpRng)
@@ -295,7 +295,7 @@ Public Class WordJumpPoint
     Public ReadOnly Property HasChanged() As Boolean Implements IJumpPointAreaEx.HasChanged
         Get
             If Not m_bHasChanged Then
-                Dim oRng As Word.Range = Me.Range.Duplicate
+                Dim oRng As WordInterop.Range = Me.Range.Duplicate
                 '' compare strings in lower case
                 Dim sString As String = oRng.Text
                 Dim sJPString As String = OriginalJPString
@@ -348,7 +348,7 @@ Public Class WordJumpPoint
     Public Overrides Sub SynchronizeName(ByVal iNewID As Integer, ByVal bIgnoreExisting As Boolean)
         MyBase.SynchronizeName(iNewID, bIgnoreExisting)
         ' check borders
-        Dim oRng As Word.Range = Me.Range
+        Dim oRng As WordInterop.Range = Me.Range
         oRng.TextRetrievalMode.IncludeHiddenText = True
         CheckJumpPointBorders(WordHelper.AntiProtectionGetText(oRng))
     End Sub
@@ -372,13 +372,13 @@ Public Class WordJumpPoint
             OrElse (Not sAreaText.EndsWith(CStr(c_chClosingBracket))) Then
             Dim col As ArrayList = GetJPFields(False)
             If col.Count > 0 Then
-                If Not IsJPField(CType(col(0), Word.Field), False, True, False) Then
+                If Not IsJPField(CType(col(0), WordInterop.Field), False, True, False) Then
                     col.Insert(0, AddCharacterField(CStr(c_chOpeningBracket), IaDoc.GetRange(Me.Range.Start, Me.Range.Start)))
                 End If
-                If Not IsJPField(CType(col(col.Count - 1), Word.Field), False, False, True) Then
+                If Not IsJPField(CType(col(col.Count - 1), WordInterop.Field), False, False, True) Then
                     col.Add(AddCharacterField(CStr(c_chClosingBracket), IaDoc.GetRange(Me.Range.End, Me.Range.End)))
                 End If
-                RestoreArea(WordHelper.GetWordFieldStart(CType(col(0), Word.Field)), WordHelper.GetWordFieldEnd(CType(col(col.Count - 1), Word.Field)))
+                RestoreArea(WordHelper.GetWordFieldStart(CType(col(0), WordInterop.Field)), WordHelper.GetWordFieldEnd(CType(col(col.Count - 1), WordInterop.Field)))
                 bResult = True
             End If
         End If
@@ -394,7 +394,7 @@ Public Class WordJumpPoint
                 Dim bDeleted As Boolean
                 Try
                     IaDoc.BeginChanging()
-                    For Each oField As Word.Field In al
+                    For Each oField As WordInterop.Field In al
                         oField.Delete()
                         bDeleted = True
                     Next
@@ -418,7 +418,7 @@ Public Class WordJumpPoint
     ''' to startPos makes range cover all inserted fields before RestoreArea sets the area to
     ''' it.
     ''' </summary>
-    Protected Overrides Sub Create(ByVal range As Word.Range)
+    Protected Overrides Sub Create(ByVal range As WordInterop.Range)
         Try
             IaDoc.BeginChanging()
             MyBase.Create(range)
@@ -453,7 +453,7 @@ Public Class WordJumpPoint
     ''' Failures from Variables.Add are swallowed, so calling this for an existing variable is
     ''' harmless.
     ''' </summary>
-    Private Shared Sub AddCharacterVariable(ByVal chr As String, ByVal wordDoc As Word.Document)
+    Private Shared Sub AddCharacterVariable(ByVal chr As String, ByVal wordDoc As WordInterop.Document)
 
         Try
             wordDoc.Variables.Add(GetCharacterVariableName(CChar(chr)), chr)
@@ -468,20 +468,20 @@ Public Class WordJumpPoint
     ''' consecutive calls insert in sequence; the field is returned for callers that track
     ''' bracket positions.
     ''' </summary>
-    Private Function AddCharacterField(ByVal oCharacter As String, ByRef oRng As Word.Range) As word.Field
+    Private Function AddCharacterField(ByVal oCharacter As String, ByRef oRng As WordInterop.Range) As WordInterop.Field
         If oRng Is Nothing Then
             Throw New ArgumentException("Range cannot be null", "oRng")
         End If
         If IaDoc.WordDoc.Fields Is Nothing Then
-            Throw New ApplicationException("Word.Document.Fields is not set to an instance of an object.")
+            Throw New ApplicationException("WordInterop.Document.Fields is not set to an instance of an object.")
         End If
         ' The variable must exist before the field is added, otherwise the field has no value
         ' to display.
         AddCharacterVariable(CChar(oCharacter))
-        Dim oField As word.Field = IaDoc.WordDoc.Fields.Add(oRng, word.WdFieldType.wdFieldDocVariable,
+        Dim oField As WordInterop.Field = IaDoc.WordDoc.Fields.Add(oRng, WordInterop.WdFieldType.wdFieldDocVariable,
                                                GetCharacterVariableName(CChar(oCharacter)), System.Reflection.Missing.Value)
 
-        oField.Result.HighlightColorIndex = word.WdColorIndex.wdAuto
+        oField.Result.HighlightColorIndex = WordInterop.WdColorIndex.wdAuto
         oField.ShowCodes = False
         oField.Locked = True
         Dim iInsertionPos As Integer = WordHelper.GetWordFieldEnd(oField)
@@ -538,7 +538,7 @@ Public Class WordJumpPoint
     ''' if IA_DV_93. Other codes must equal IA_JP_BODY, or IA_JP_BRACKET with the matching
     ''' bracket as the field result.
     ''' </summary>
-    Private Shared Function IsJPField(ByVal oFld As word.Field,
+    Private Shared Function IsJPField(ByVal oFld As WordInterop.Field,
         ByVal isBodyField As Boolean,
         ByVal isOpenBracketField As Boolean, ByVal isCloseBracketField As Boolean) As Boolean
         Dim sfldCode As String = oFld.Code.Text.Trim()
