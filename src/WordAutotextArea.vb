@@ -451,4 +451,31 @@ Partial Public Class WordAutotextArea
         Public AutotextName As String
     End Structure
 
+    ''' <summary>
+    ''' Replaces the area's content with what insertText puts into its range, drops the dummy
+    ''' final paragraph when asked, marks the area over the new content with the blanks asked
+    ''' for outside it, gives the areas brought in new ids and highlights the autotext.
+    ''' </summary>
+    Private Sub InternalSetAutotext(ByVal insertText As InsertTextForMacro, ByVal args As Object, ByVal leadingBlank As [Boolean], ByVal trailingBlank As [Boolean])
+        Try
+            IaDoc.BeginChanging()
+            Highlight = False
+            Dim oRng As Microsoft.Office.Interop.Word.Range = Me.Range
+            oRng.Text = ""
+            Dim bDeleteDummyParagraph As [Boolean]
+            insertText(oRng, args, bDeleteDummyParagraph)
+            If bDeleteDummyParagraph AndAlso oRng.End > oRng.Start AndAlso IaDoc.GetRange(oRng.End - 1, oRng.End).Text = vbCr Then
+                IaDoc.GetRange(oRng.End - 1, oRng.End).Delete()
+            End If
+            Me.RestoreArea(oRng)
+            Me.InsertSpace(Me.BookmarkName, leadingBlank, trailingBlank)
+            WordJumpPoint.EnsureDocVariablesExist(Me.Range)
+            IaDoc.SynchronizeAreaBookmarks(Me.Range, True)
+            StoreText()
+            Highlight = True
+        Finally
+            IaDoc.EndChanging()
+        End Try
+    End Sub
+
 End Class

@@ -174,7 +174,7 @@ Partial Public Class WordDocument
                 ' Releases the add-in wrapper obtained from COMAddIns.Item once the document
                 ' exists; the returned document object itself is handed to the caller
                 ' unreleased.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(addin)
+                If System.Runtime.InteropServices.Marshal.IsComObject(addin) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(addin)
                 Return ret
             End If
         Catch ex As Exception
@@ -463,8 +463,8 @@ Partial Public Class WordDocument
                 Dim ret As Editor.TextInterface.ITextDocument = docFactory.NewDocument(aWordDoc, metadata)
                 ' Both wrappers are released after NewDocument returns; the returned document
                 ' is not one of them and stays usable by the caller.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(docFactory)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(aCOMAddin)
+                If System.Runtime.InteropServices.Marshal.IsComObject(docFactory) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(docFactory)
+                If System.Runtime.InteropServices.Marshal.IsComObject(aCOMAddin) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(aCOMAddin)
                 Return ret
             End If
         Catch ex As Exception
@@ -486,7 +486,7 @@ Partial Public Class WordDocument
         Try
             If (mWordDoc IsNot Nothing) Then
 
-                Do While (System.Runtime.InteropServices.Marshal.ReleaseComObject(mWordDoc) <> 0)
+                Do While System.Runtime.InteropServices.Marshal.IsComObject(mWordDoc) AndAlso (System.Runtime.InteropServices.Marshal.ReleaseComObject(mWordDoc) <> 0)
                 Loop
                 mWordDoc = Nothing
             End If
