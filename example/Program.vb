@@ -23,6 +23,33 @@ Module Program
         Catch ex As Exception
             Console.WriteLine("   bad metadata refused: {0}", ex.Message)
         End Try
+        Console.WriteLine("2. Find areas")
+        Dim oFirst As WordDictationArea = CType(oDoc.GetArea(1), WordDictationArea)
+        Console.WriteLine("   GetArea(1): {0}, GetArea(99): {1}", oFirst.Range.Text, If(oDoc.GetArea(99) Is Nothing, "Nothing", "found"))
+        Dim iCount As Integer = 0
+        For Each oArea As WordArea In oWord.GetAreas(oWord.WordDoc.Range(0, 30), AreaType.Dictation, False)
+            iCount += 1
+        Next
+        Console.WriteLine("   dictation areas in 0-30: {0}", iCount)
+        oWord.WordDoc.ActiveWindow.Selection.SetRange(40, 40)
+        Dim ePos As CursorPosition
+        Dim oCurrent As IArea = oDoc.GetCurrentArea(ePos)
+        Console.WriteLine("   current area at 40: {0} ({1}); relative to area 1: {2}; valid: {3}", oCurrent.Id, ePos, oDoc.GetRelativeCursorPos(1), oDoc.IsCursorInValidArea())
+
+        Console.WriteLine("3. Dictation areas")
+        Dim oSecond As WordDictationArea = CType(oDoc.GetArea(2), WordDictationArea)
+        oSecond.SetText("no acute findings.")
+        Console.WriteLine("   SetText: '{0}', Length {1}", oSecond.Range.Text, oSecond.Length)
+        oSecond.SetTextFromTo("chronic", 3, 8)
+        Dim oSplit As ISplitInfo = Nothing
+        Console.WriteLine("   SetTextFromTo: '{0}'", oSecond.GetText(oSplit))
+        oSecond.SelectFromTo(3, 10)
+        Dim iStart, iEnd As Integer, bBefore As Boolean
+        oSecond.GetSelection(iStart, iEnd, bBefore)
+        Console.WriteLine("   selection {0}-{1}, SelectionStart {2}, SelectionEnd {3}", iStart, iEnd, oSecond.SelectionStart, oSecond.SelectionEnd)
+        oWord.WordDoc.ActiveWindow.Selection.SetRange(0, 0)
+        oFirst.GetSelection(iStart, iEnd, bBefore)
+        Console.WriteLine("   cursor outside area 1: {0}-{1}, before it: {2}", iStart, iEnd, bBefore)
         Return 0
     End Function
 

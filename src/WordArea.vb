@@ -1074,11 +1074,19 @@ Partial Public MustInherit Class WordArea
         Me.RestoreArea(range)
     End Sub
 
-    ''' <summary>Widens the bookmark sBookmarkName, if given, over text inserted at its edge.</summary>
+    ''' <summary>
+    ''' Puts the bookmark sBookmarkName, if given, back over text set into it (Word deletes a
+    ''' bookmark whose whole text is replaced) or widens it over text inserted at its edge.
+    ''' </summary>
     Protected Sub AdjustBookmarks(ByVal oRng As MsWord.Range, ByVal sBookmarkName As String, ByVal sIgnoreBookmark As String, ByVal bAdjustOthers As Boolean)
         If String.IsNullOrEmpty(sBookmarkName) OrElse sBookmarkName = sIgnoreBookmark Then Exit Sub
-        Dim oBmkRange As MsWord.Range = Me.IaDoc.GetBmk(sBookmarkName).Range
-        Me.IaDoc.WordDoc.Bookmarks.Add(sBookmarkName, WordHelper.ToObj(Me.IaDoc.GetRange(Math.Min(oBmkRange.Start, oRng.Start), Math.Max(oBmkRange.End, oRng.End))))
+        Dim iStart As Integer = oRng.Start, iEnd As Integer = oRng.End
+        If Me.IaDoc.WordDoc.Bookmarks.Exists(sBookmarkName) Then
+            Dim oBmkRange As MsWord.Range = Me.IaDoc.GetBmk(sBookmarkName).Range
+            iStart = Math.Min(oBmkRange.Start, iStart)
+            iEnd = Math.Max(oBmkRange.End, iEnd)
+        End If
+        Me.IaDoc.WordDoc.Bookmarks.Add(sBookmarkName, WordHelper.ToObj(Me.IaDoc.GetRange(iStart, iEnd)))
     End Sub
 
     ''' <summary>Adds the named bookmarks that a deletion took away again at rng.</summary>
