@@ -50,6 +50,14 @@ Module Program
         oWord.WordDoc.ActiveWindow.Selection.SetRange(0, 0)
         oFirst.GetSelection(iStart, iEnd, bBefore)
         Console.WriteLine("   cursor outside area 1: {0}-{1}, before it: {2}", iStart, iEnd, bBefore)
+        Console.WriteLine("4. Autotexts")
+        Dim oAutotext As WordAutotextArea = CType(oDoc.GetArea(3), WordAutotextArea)
+        oAutotext.SetAutotextFromString("review in clinic.", False, False)
+        Console.WriteLine("   from string: '{0}'", oAutotext.Range.Text)
+        oAutotext.SetAutotext(IO.Path.Combine(IO.Path.GetDirectoryName(args(0)), "autotext.rtf"), Nothing, "", False, False)
+        Console.WriteLine("   from file: '{0}'", oAutotext.Range.Text)
+        oWord.VisualisationGuard.Check()
+        Console.WriteLine("   after Check: still an area: {0}", oAutotext.Exists)
         Return 0
     End Function
 
