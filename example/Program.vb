@@ -23,6 +23,12 @@ Module Program
         Catch ex As Exception
             Console.WriteLine("   bad metadata refused: {0}", ex.Message)
         End Try
+        Console.WriteLine("   no VSTO add-in or manifest here, the COM add-in made a {0}", oDoc.GetType().Name)
+        Try
+            WordDocument.CreateFactory(oApp.Documents.Open(args(0)), sMetadata, IO.Path.GetTempPath(), False)
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+            Console.WriteLine("   CreateFactory stops at the Windows proxy: {0}", ex.GetType().Name)
+        End Try
         Console.WriteLine("2. Find areas")
         Dim oFirst As WordDictationArea = CType(oDoc.GetArea(1), WordDictationArea)
         Console.WriteLine("   GetArea(1): {0}, GetArea(99): {1}", oFirst.Range.Text, If(oDoc.GetArea(99) Is Nothing, "Nothing", "found"))
@@ -61,6 +67,11 @@ Module Program
         AutotextFromMemory(oApp, oWord, oAutotext, IO.Path.GetDirectoryName(args(0)))
         JumpPoints(oWord)
         BitmapAndHybrid(oWord, IO.Path.GetDirectoryName(args(0)))
+        SplitDeleteShow(oWord)
+        CursorAndSelection(oWord)
+        Surroundings(oWord)
+        MemoryAndFile(oApp, oWord)
+        Identity(oWord)
         Return 0
     End Function
 
@@ -112,6 +123,141 @@ Module Program
         For Each oArea As WordArea In oWord.AllAreas(True)
             Console.WriteLine("   area {0} {1} {2}-{3}", oArea.Id, oArea.Type, oArea.StartPosition, oArea.EndPosition)
         Next
+    End Sub
+
+    Private Function Describe(ByVal oSplit As ISplitInfo) As String
+        If oSplit Is Nothing Then Return "no split"
+        Return String.Format("area {0} -> new {1} at {2}", oSplit.AreaId, String.Join(",", oSplit.NewAreaIds), String.Join(",", oSplit.SplitPositions))
+    End Function
+
+    Private Sub SplitDeleteShow(ByVal oWord As WordDocument)
+        Console.WriteLine("7. Split, delete, hide and show")
+        Dim oArea As WordArea = oWord.GetArea(8)
+        Console.WriteLine("   SplitArea(8, 3): {0}", Describe(oWord.SplitArea(8, 3, True)))
+        Dim oDeletion As IDeletionInfo = Nothing
+        Console.WriteLine("   SplitArea at {0}: {1}", oWord.GetArea(11).StartPosition + 4, Describe(oWord.SplitArea(oWord.GetArea(11).StartPosition + 4, oDeletion)))
+        Console.WriteLine("   SplitArea outside any dictation area: {0}", Describe(oWord.SplitArea(2, oDeletion)))
+        Dim oKeep As WordArea = oWord.GetArea(2)
+        Dim sText As String = oKeep.Range.Text
+        oKeep.Delete(False)
+        Console.WriteLine("   Delete(False) on area 2: still an area: {0}, text '{1}' stays: {2}", oKeep.Exists, sText, oWord.WordDoc.Range.Text.Contains(sText))
+        Dim oDrop As WordArea = oWord.GetArea(10)
+        sText = oDrop.Range.Text
+        oDrop.Delete(True)
+        Console.WriteLine("   Delete(True) on area 10: text '{0}' gone: {1}", sText, Not oWord.WordDoc.Range.Text.Contains(sText))
+        Dim oHide As WordArea = oWord.GetArea(13)
+        oHide.Show(False)
+        Console.WriteLine("   Show(False) on area 13: Visible {0}, text '{1}', hidden: {2}", oHide.Visible, oHide.Range.Text, oWord.IsAreaHidden(13))
+        oHide.Show(True)
+        Console.WriteLine("   Show(True): Visible {0}, text '{1}'", oHide.Visible, oHide.Range.Text)
+        Dim oFirst As WordArea = oWord.GetArea(1)
+        oFirst("Author") = "Dr. Lee"
+        oFirst("Priority") = "high"
+        oFirst("Priority") = Nothing
+        Console.WriteLine("   attributes: Author '{0}', Priority removed: {1}", oFirst("Author"), oFirst("Priority") Is Nothing)
+        Dim oSel As Microsoft.Office.Interop.Word.Selection = oWord.WordDoc.ActiveWindow.Selection
+        oFirst.Select()
+        Console.Write("   Select: {0}-{1}", oSel.Start, oSel.End)
+        oFirst.SetCursorToStart()
+        Console.Write(", SetCursorToStart: {0}-{1}", oSel.Start, oSel.End)
+        oFirst.SetCursorToEnd()
+        Console.WriteLine(", SetCursorToEnd: {0}-{1}", oSel.Start, oSel.End)
+    End Sub
+
+    Private Sub CursorAndSelection(ByVal oWord As WordDocument)
+        Console.WriteLine("8. Cursor and selection")
+        Dim iStart, iEnd As Integer
+        oWord.SetActualCursorPosition(12, 20)
+        oWord.GetActualCursorPosition(iStart, iEnd)
+        Console.WriteLine("   SetActualCursorPosition(12, 20) -> {0}-{1}, IsSelection {2}", iStart, iEnd, oWord.IsSelection())
+        oWord.StoreSelection()
+        Console.Write("   stored; unchanged: {0}", oWord.HasSelectionChanged())
+        oWord.SetActualCursorPosition(3, 3)
+        Console.Write(", after moving: {0}", oWord.HasSelectionChanged())
+        Console.WriteLine(", RestoreSelection {0}", oWord.RestoreSelection())
+        oWord.GetActualCursorPosition(iStart, iEnd)
+        Console.WriteLine("   restored to {0}-{1}", iStart, iEnd)
+        oWord.ClearSelection(Direction.Forwards)
+        oWord.GetActualCursorPosition(iStart, iEnd)
+        Console.WriteLine("   ClearSelection(Forward) -> {0}-{1}, IsSelection {2}", iStart, iEnd, oWord.IsSelection())
+        Try
+            oWord.GetTextSelection(False).HasSelectionChanged()
+        Catch ex As IaException
+            Console.WriteLine("   HasSelectionChanged before Store refused: {0}", ex.Message)
+        End Try
+        oWord.SetActualCursorPosition(12, 20)
+        Dim oTextSel As TextSelection = oWord.GetTextSelection(True)
+        oWord.SetActualCursorPosition(0, 5)
+        Console.WriteLine("   GetTextSelection(True) sees the move: {0}", oTextSel.HasSelectionChanged())
+        oTextSel.Restore()
+        oWord.GetActualCursorPosition(iStart, iEnd)
+        Console.WriteLine("   Restore -> {0}-{1}", iStart, iEnd)
+        oWord.SetActualCursorPosition(0, 0)
+        Console.Write("   FindText 'Plan' forward: {0}", oWord.FindText("plan", Direction.Forwards))
+        oWord.GetActualCursorPosition(iStart, iEnd)
+        Console.WriteLine(" at {0}-{1}; 'absent' found: {2}", iStart, iEnd, oWord.FindText("absent", Direction.Forwards))
+    End Sub
+
+    Private Sub Surroundings(ByVal oWord As WordDocument)
+        Console.WriteLine("9. Surroundings")
+        Dim sText As String = Nothing, iPos As Integer
+        oWord.SetActualCursorPosition(oWord.GetArea(11).StartPosition, oWord.GetArea(11).StartPosition)
+        oWord.GetCursorSurroundings(2, 2, sText, iPos)
+        Console.WriteLine("   GetCursorSurroundings(2, 2): '{0}' cursor at {1}", sText, iPos)
+        oWord.GetAreaSurroundings(1, 2, 3, sText, iPos)
+        Console.WriteLine("   GetAreaSurroundings(1, 2, 3): '{0}' area at {1}", sText, iPos)
+        Try
+            oWord.GetAreaSurroundings(99, 2, 3, sText, iPos)
+        Catch ex As ArgumentException
+            Console.WriteLine("   unknown area refused: {0}", ex.Message)
+        End Try
+        Dim aLeft() As TalleRia.Interop.SmIaInternalTI.SSurroundingData = Nothing, aRight() As TalleRia.Interop.SmIaInternalTI.SSurroundingData = Nothing
+        oWord.GetSurroundings(oWord.GetArea(11).StartPosition, oWord.GetArea(11).StartPosition, 3, 3, aLeft, aRight)
+        For Each oData As TalleRia.Interop.SmIaInternalTI.SSurroundingData In aLeft.Concat(aRight)
+            Console.WriteLine("   GetSurroundings: '{0}' {1} area {2}", oData.text, oData.type, oData.areaId)
+        Next
+        Console.WriteLine("   GetTextBetweenAreas(1, 11): '{0}'", oWord.GetTextBetweenAreas(1, 11))
+        Console.WriteLine("   GetTextBetweenAreas(11, 1): '{0}'", oWord.GetTextBetweenAreas(11, 1))
+    End Sub
+
+    Private Sub PrintAreas(ByVal oWord As WordDocument)
+        For Each oArea As WordArea In oWord.AllAreas(True)
+            Console.WriteLine("   area {0} {1} '{2}' Author '{3}'", oArea.Id, oArea.Type, oArea.Range.Text, oArea("Author"))
+        Next
+    End Sub
+
+    Private Sub MemoryAndFile(ByVal oApp As Microsoft.Office.Interop.Word.Application, ByVal oWord As WordDocument)
+        Console.WriteLine("10. Memory and file")
+        Dim abData() As Byte = Nothing, abMeta() As Byte = Nothing
+        oWord.SaveToMemory(abData, abMeta)
+        Dim oCopy As WordDocument = CType(WordDocument.CreateDocument(oApp.Documents.Add(), "", Nothing), WordDocument)
+        oCopy.LoadFromMemory(abData, abMeta)
+        Console.WriteLine("   loaded from memory: '{0}'", oCopy.WordDoc.Range.Text.TrimEnd(ChrW(13)))
+        PrintAreas(oCopy)
+        Try
+            oCopy.LoadFromMemory(New Byte() {60, 120, 62}, abMeta)
+        Catch ex As InvalidOperationException
+            Console.WriteLine("   bytes that are no saved document refused: {0}", ex.Message)
+        End Try
+        Dim sFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "SmIaExample.rtf")
+        oWord.Save(sFile, Nothing)
+        Dim oReopened As WordDocument = CType(WordDocument.CreateDocument(oApp.Documents.Open(sFile), "", Nothing), WordDocument)
+        Console.WriteLine("   saved to {0} and opened again: '{1}'", sFile, oReopened.WordDoc.Range.Text.TrimEnd(ChrW(13)))
+        PrintAreas(oReopened)
+    End Sub
+
+    Private Sub Identity(ByVal oWord As WordDocument)
+        Console.WriteLine("11. Identity and properties")
+        oWord.Id = "REPORT-7"
+        oWord.Guid = System.Guid.NewGuid().ToString()
+        oWord.RecoveryId = "recovery-1"
+        oWord.FormatString = "A4"
+        Console.WriteLine("   Id {0}, bookmark of area 1 '{1}', Guid set: {2}, RecoveryId {3}, FormatString {4}", oWord.Id, oWord.GetArea(1).BookmarkName, oWord.Guid.Length = 36, oWord.RecoveryId, oWord.FormatString)
+        Console.WriteLine("   LastAreaId {0}, TextLength {1}", oWord.LastAreaId, oWord.TextLength)
+        oWord.RemoveAdditionalMetaData()
+        Console.WriteLine("   after RemoveAdditionalMetaData: Id '{0}', Guid '{1}', RecoveryId '{2}', FormatString '{3}', LastAreaId {4}", oWord.Id, oWord.Guid, oWord.RecoveryId, oWord.FormatString, oWord.LastAreaId)
+        oWord.Dispose()
+        Console.WriteLine("   disposed: WordDoc is Nothing: {0}", oWord.WordDoc Is Nothing)
     End Sub
 
 End Module

@@ -50,8 +50,9 @@ Namespace Microsoft.Office.Interop.Word
                     sb.Append("{\propname ").Append(Escape(p.Name)).Append("}\proptype30{\staticval ").Append(Escape(CStr(p.Value))).Append("}")
                 Next
                 sb.Append("}")
+            Else
+                sb.Append(" ")
             End If
-            sb.Append(" ")
             Dim marks As List(Of Bookmark) = doc.BookmarkList.Where(Function(b) s <= b.Anchor.S AndAlso b.Anchor.E <= e).ToList()
             Dim hidden As Boolean = False
             Dim saved As New Stack(Of Boolean)
