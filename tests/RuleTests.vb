@@ -1,0 +1,81 @@
+' The rules that the jobs rest on: which areas a filter yields, which bookmarks are areas of
+' which type, what metadata gives, how surroundings are cut, and what split and delete keep.
+<TestFixture>
+Public Class RuleTests
+
+    <Test>
+    Public Sub AreaFiltersByTypeRangeAndEnclosing()
+        Dim oDoc As WordDocument = Report.Open()
+        Dim oFilter As ITextDocument = oDoc
+        Assert.AreEqual("1:10-22 2:35-48 4:72-77", Report.Areas(oFilter.GetAreas(AreaType.Dictation Or AreaType.JumpPoint, True)))
+        Assert.AreEqual("2:35-48 3:55-65", Report.Areas(oDoc.GetAreas(oDoc.WordDoc.Range(40, 60), AreaType.All, False)))
+        Assert.AreEqual("", Report.Areas(oDoc.GetAreas(oDoc.WordDoc.Range(23, 34), AreaType.All, False)))
+        Report.Selection(oDoc).SetRange(12, 18)
+        oDoc.CreateAreaFromSelection(Nothing, Nothing)
+        oDoc.WordDoc.Bookmarks(oDoc.GetArea(1).BookmarkName).End = 22
+        Assert.AreEqual("1:10-22 5:12-18", Report.Areas(oDoc.GetAreas(oDoc.WordDoc.Range(11, 14), AreaType.All, False)))
+        Assert.AreEqual("5:12-18", Report.Areas(oDoc.GetAreas(oDoc.WordDoc.Range(11, 14), AreaType.All, True)))
+    End Sub
+
+    <Test>
+    Public Sub BookmarkNamesGiveTheAreaTypes()
+        Dim sRtf As String = Report.RtfFile("{\*\bkmkstart IA_MA__7}one{\*\bkmkend IA_MA__7} {\*\bkmkstart IA_NM__8}two{\*\bkmkend IA_NM__8} " &
+            "{\*\bkmkstart IA_HA__9}three{\*\bkmkend IA_HA__9} {\*\bkmkstart Note}four{\*\bkmkend Note} {\*\bkmkstart IA_DA_5}five{\*\bkmkend IA_DA_5}")
+        Dim oDoc As WordDocument = CType(WordDocument.CreateDocument(Report.App.Documents.Open(sRtf), "", Nothing), WordDocument)
+        Assert.AreEqual({AreaType.Autotext, AreaType.SpeechRelatedAutotext, AreaType.HybridArea}, oDoc.AllAreas(True).Cast(Of WordArea)().Select(Function(a) a.Type).ToArray())
+        Assert.AreEqual("7:0-3 8:4-7 9:8-13", Report.Areas(oDoc.AllAreas(True)))
+        Dim oName As New WordArea.AreaBookmarkName("IA_JP_R7_12")
+        Assert.AreEqual({"JumpPoint", "R7", "12"}, {oName.Type.ToString(), oName.DocumentId, oName.IntAreaID.ToString()})
+        oName.Type = AreaType.BitmapArea
+        Assert.AreEqual("IA_PF_R7_12", oName.BookmarkName)
+        Assert.IsFalse(New WordArea.AreaBookmarkName("IA_DA_12").Valid)
+        Assert.AreEqual(AreaType.Undefined, New WordArea.AreaBookmarkName("IA_XX_R7_12").Type)
+        Assert.Throws(Of ArgumentException)(Sub() oName.DocumentId = "R_7")
+    End Sub
+
+    <Test>
+    Public Sub MetadataGivesAreasAndTheNextId()
+        Dim oDoc As WordDocument = Report.Open(Report.Text, "<ArrayOfAreaData>" &
+            "<AreaData><type>SpeechRelatedAutotext</type><id>7</id><from>10</from><to>22</to></AreaData>" &
+            "<AreaData><type>HybridArea</type><id>3</id><from>35</from><to>48</to></AreaData></ArrayOfAreaData>")
+        Assert.AreEqual("7:10-22 3:35-48", Report.Areas(oDoc.AllAreas(True)))
+        Assert.AreEqual(AreaType.SpeechRelatedAutotext, oDoc.GetArea(7).Type)
+        Assert.AreEqual(AreaType.HybridArea, oDoc.GetArea(3).Type)
+        Assert.Greater(oDoc.InsertAreaAt(AreaType.JumpPoint, 70, Nothing, Nothing).Id, 7)
+        Assert.AreEqual("", Report.Areas(Report.Open(Report.Text, "").AllAreas(True)))
+        Dim ex As IaException = Assert.Throws(Of IaException)(Sub() Report.Open(Report.Text, "<ArrayOfAreaData><AreaData>"))
+        StringAssert.StartsWith("Invalid metadata", ex.Message)
+        Assert.Throws(Of IaException)(Sub() Report.Open(Report.Text, "<ArrayOfAreaData><AreaData><id>x</id></AreaData></ArrayOfAreaData>"))
+    End Sub
+
+    <Test>
+    Public Sub SurroundingsAreCutAtAreasAndJumpPoints()
+        Dim oDoc As WordDocument = Report.Open()
+        Dim aLeft() As TalleRia.Interop.SmIaInternalTI.SSurroundingData = Nothing, aRight() As TalleRia.Interop.SmIaInternalTI.SSurroundingData = Nothing
+        oDoc.GetSurroundings(40, 40, 2, 2, aLeft, aRight)
+        Assert.AreEqual({": |inText|-1", "norma|inDictationArea|2"}, aLeft.Select(Function(d) d.text & "|" & d.type.ToString() & "|" & d.areaId).ToArray())
+        Assert.AreEqual("l study|inDictationArea|2", aRight.Select(Function(d) d.text & "|" & d.type.ToString() & "|" & d.areaId).First())
+        oDoc.GetSurroundings(74, 74, 1, 1, aLeft, aRight)
+        Assert.IsTrue(aLeft.Concat(aRight).Any(Function(d) d.areaId = 4 AndAlso d.type <> TalleRia.Interop.SmIaInternalTI.SurroundingType.inText))
+        Assert.AreEqual("", oDoc.GetTextBetweenAreas(2, 1))
+        Assert.AreEqual("Findings: ", oDoc.GetTextBetweenAreas(-1, 1))
+    End Sub
+
+    <Test>
+    Public Sub SplitAndDeleteKeepWhatLiesBeside()
+        Dim oDoc As WordDocument = Report.Open()
+        Assert.IsNull(oDoc.SplitArea(30, Nothing))
+        Dim oBeside As WordArea = CType(oDoc.InsertAreaAt(AreaType.BitmapArea, 48, Nothing, Nothing), WordArea)
+        oDoc.GetArea(2).Delete(True)
+        Assert.IsTrue(oBeside.Exists)
+        Assert.AreEqual({35, 35}, {oBeside.StartPosition, oBeside.EndPosition})
+        Dim oDeletion As IDeletionInfo = Nothing
+        Dim oSplit As ISplitInfo = oDoc.SplitArea(oDoc.WordDoc.Range(15, 18), oDeletion)
+        Assert.IsNotNull(oDeletion)
+        Assert.AreEqual(1, oSplit.AreaId)
+        Assert.AreEqual(2, oSplit.NewAreaIds.Length)
+        oDoc.GetArea(3).Delete(False)
+        Assert.IsTrue(oDoc.WordDoc.Range.Text.Contains("follow up."))
+    End Sub
+
+End Class
