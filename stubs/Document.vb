@@ -113,15 +113,13 @@ Namespace Microsoft.Office.Interop.Word
         Friend Sub Load(ByVal fileName As String)
             FullName = fileName
             Dim content As RtfContent = Rtf.Read(IO.File.ReadAllText(fileName))
-            ' The file's last paragraph mark is the document's own final one.
-            If content.Cells.Count > 0 AndAlso content.Cells(content.Cells.Count - 1).Ch = vbCr(0) Then content.Cells.RemoveAt(content.Cells.Count - 1)
             For Each kv As KeyValuePair(Of String, String) In content.Variables
                 VariableValues(kv.Key) = kv.Value
             Next
             For Each kv As KeyValuePair(Of String, String) In content.Properties
                 Properties.Add(kv.Key, False, Office.Core.MsoDocProperties.msoPropertyTypeString, kv.Value)
             Next
-            InsertContent(0, content)
+            Range().Replace(content)
             UndoClear()
         End Sub
 

@@ -284,10 +284,7 @@ Namespace Microsoft.Office.Interop.Word
         ' The clipboard's RTF replaces the range, which then covers it.
         Public Sub Paste()
             Dim rtfText As String = CStr(System.Windows.Forms.Clipboard.GetData(System.Windows.Forms.DataFormats.Rtf))
-            Dim content As RtfContent = Rtf.Read(rtfText)
-            ' Pasted over the final paragraph mark, the content's last mark takes its place.
-            If m_anchor.E >= Doc.Cells.Count AndAlso content.Cells.Count > 0 AndAlso content.Cells(content.Cells.Count - 1).Ch = vbCr(0) Then content.Cells.RemoveAt(content.Cells.Count - 1)
-            Replace(content)
+            Replace(Rtf.Read(rtfText))
         End Sub
 
         ' A file that Document.Save wrote replaces the range, which then covers it; with a
@@ -307,8 +304,10 @@ Namespace Microsoft.Office.Interop.Word
             Replace(content)
         End Sub
 
-        Private Sub Replace(ByVal content As RtfContent)
+        ' Over the final paragraph mark, the content's last mark takes its place.
+        Friend Sub Replace(ByVal content As RtfContent)
             Dim p As Integer = m_anchor.S
+            If m_anchor.E >= Doc.Cells.Count AndAlso content.Cells.Count > 0 AndAlso content.Cells(content.Cells.Count - 1).Ch = vbCr(0) Then content.Cells.RemoveAt(content.Cells.Count - 1)
             Doc.DeleteCells(p, m_anchor.E)
             SetRange(p, p + Doc.InsertContent(p, content))
         End Sub
