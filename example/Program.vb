@@ -11,13 +11,12 @@ Module Program
         Dim oApp As New Microsoft.Office.Interop.Word.Application
         Dim oWordDoc As Microsoft.Office.Interop.Word.Document = oApp.Documents.Open(args(0))
         Dim sMetadata As String = IO.File.ReadAllText(args(1))
+        Dim sFolder As String = IO.Path.GetDirectoryName(args(0))
 
         Console.WriteLine("1. Open")
         Dim oDoc As ITextDocument = WordDocument.CreateDocument(oWordDoc, sMetadata, Nothing)
         Dim oWord As WordDocument = CType(oDoc, WordDocument)
-        For Each oArea As WordArea In oWord.AllAreas
-            Console.WriteLine("   area {0} {1} {2}-{3} '{4}'", oArea.Id, oArea.Type, oArea.StartPosition, oArea.EndPosition, oArea.Range.Text)
-        Next
+        PrintAreas(oWord)
         Try
             WordDocument.CreateDocument(oWordDoc, "<ArrayOfAreaData><AreaData>", Nothing)
         Catch ex As Exception
@@ -60,13 +59,13 @@ Module Program
         Dim oAutotext As WordAutotextArea = CType(oDoc.GetArea(3), WordAutotextArea)
         oAutotext.SetAutotextFromString("review in clinic.", False, False)
         Console.WriteLine("   from string: '{0}'", oAutotext.Range.Text)
-        oAutotext.SetAutotext(IO.Path.Combine(IO.Path.GetDirectoryName(args(0)), "autotext.rtf"), Nothing, "", False, False)
+        oAutotext.SetAutotext(IO.Path.Combine(sFolder, "autotext.rtf"), Nothing, "", False, False)
         Console.WriteLine("   from file: '{0}'", oAutotext.Range.Text)
         oWord.VisualisationGuard.Check()
         Console.WriteLine("   after Check: still an area: {0}", oAutotext.Exists)
-        AutotextFromMemory(oApp, oWord, oAutotext, IO.Path.GetDirectoryName(args(0)))
+        AutotextFromMemory(oApp, oWord, oAutotext, sFolder)
         JumpPoints(oWord)
-        BitmapAndHybrid(oWord, IO.Path.GetDirectoryName(args(0)))
+        BitmapAndHybrid(oWord, sFolder)
         SplitDeleteShow(oWord)
         CursorAndSelection(oWord)
         Surroundings(oWord)
@@ -120,9 +119,7 @@ Module Program
         Dim oLeft As ISplitInfo = Nothing, oRight As ISplitInfo = Nothing
         Dim oHybrid As IHybridArea = oWord.CreateAreaFromSelection(oLeft, oRight)
         Console.WriteLine("   hybrid area {0} over '{1}'", oHybrid.Id, CType(oHybrid, WordArea).Range.Text)
-        For Each oArea As WordArea In oWord.AllAreas(True)
-            Console.WriteLine("   area {0} {1} {2}-{3}", oArea.Id, oArea.Type, oArea.StartPosition, oArea.EndPosition)
-        Next
+        PrintAreas(oWord)
     End Sub
 
     Private Function Describe(ByVal oSplit As ISplitInfo) As String
@@ -222,7 +219,7 @@ Module Program
 
     Private Sub PrintAreas(ByVal oWord As WordDocument)
         For Each oArea As WordArea In oWord.AllAreas(True)
-            Console.WriteLine("   area {0} {1} '{2}' Author '{3}'", oArea.Id, oArea.Type, oArea.Range.Text, oArea("Author"))
+            Console.WriteLine("   area {0} {1} {2}-{3} '{4}'{5}", oArea.Id, oArea.Type, oArea.StartPosition, oArea.EndPosition, oArea.Range.Text, If(oArea("Author") Is Nothing, "", " Author " & oArea("Author")))
         Next
     End Sub
 
