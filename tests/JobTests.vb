@@ -90,7 +90,7 @@ Public Class JobTests
     Public Sub SplitDeleteShowAndAttributes()
         Dim oDoc As WordDocument = Report.Open()
         Dim oSplit As ISplitInfo = oDoc.SplitArea(1, 5, True)
-        Assert.AreEqual(1, oSplit.NewAreaIds.Length - 1)
+        Assert.AreEqual(2, oSplit.NewAreaIds.Length)
         Assert.AreEqual("lungs", oDoc.GetArea(1).Range.Text)
         oDoc.SplitArea(42, Nothing)
         Assert.AreEqual("normal ", oDoc.GetArea(2).Range.Text)

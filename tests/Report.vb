@@ -21,7 +21,6 @@ Module Report
     End Function
 
     Public Function Open(Optional ByVal sText As String = Text, Optional ByVal sMetadata As String = Metadata) As WordDocument
-        GC.KeepAlive(GetType(Connect))
         Return CType(WordDocument.CreateDocument(App.Documents.Open(RtfFile(sText)), sMetadata, Nothing), WordDocument)
     End Function
 
