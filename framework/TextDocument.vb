@@ -243,25 +243,30 @@ Namespace TalleRia.InterActive.Editor.Internal
         End Sub
 
         ''' <summary>
-        ''' The text of startPos..endPos cut into pieces: plain text between areas, and the text
-        ''' of each area in start order; Nothing for an empty span.
+        ''' The text of startPos..endPos cut into pieces: at each position the innermost area of
+        ''' the main text story that covers it, or plain text, up to the first of that area's end,
+        ''' the next area's start and endPos; Nothing for an empty span.
         ''' </summary>
         Protected Function BuildSurroundingAreaStruct(ByVal startPos As Integer, ByVal endPos As Integer) As SSurroundingData()
+            Const MainTextStory As Integer = 1
             Dim oData As New ArrayList
             Dim iPos As Integer = startPos
-            For Each oArea As Area In GetAreas(AreaType.All, True)
-                If oArea.EndPosition <= iPos OrElse oArea.StartPosition >= endPos Then Continue For
-                If oArea.StartPosition > iPos Then
-                    CreateSurroundingData(AreaType.Undefined, GetRawText(iPos, oArea.StartPosition), Nothing, iPos, oData)
-                    iPos = oArea.StartPosition
+            While iPos < endPos
+                Dim oInner As Area = Nothing
+                Dim iCut As Integer = endPos
+                For Each oArea As Area In GetAreas(AreaType.All, False)
+                    If oArea.StoryId <> MainTextStory Then Continue For
+                    If oArea.StartPosition > iPos Then iCut = Math.Min(iCut, oArea.StartPosition)
+                    If oArea.StartPosition <= iPos AndAlso oArea.EndPosition > iPos AndAlso (oInner Is Nothing OrElse oArea.EndPosition - oArea.StartPosition < oInner.EndPosition - oInner.StartPosition) Then oInner = oArea
+                Next
+                If oInner Is Nothing Then
+                    CreateSurroundingData(AreaType.Undefined, GetRawText(iPos, iCut), Nothing, iPos, oData)
+                Else
+                    iCut = Math.Min(iCut, oInner.EndPosition)
+                    CreateSurroundingData(oInner.Type, GetRawText(iPos, iCut), oInner, iPos, oData)
                 End If
-                Dim iEnd As Integer = Math.Min(oArea.EndPosition, endPos)
-                CreateSurroundingData(oArea.Type, GetRawText(iPos, iEnd), oArea, iPos, oData)
-                iPos = iEnd
-            Next
-            If iPos < endPos Then
-                CreateSurroundingData(AreaType.Undefined, GetRawText(iPos, endPos), Nothing, iPos, oData)
-            End If
+                iPos = iCut
+            End While
             If oData.Count = 0 Then Return Nothing
             Return CType(oData.ToArray(GetType(SSurroundingData)), SSurroundingData())
         End Function

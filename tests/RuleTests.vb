@@ -59,6 +59,11 @@ Public Class RuleTests
         Assert.IsTrue(aLeft.Concat(aRight).Any(Function(d) d.areaId = 4 AndAlso d.type <> TalleRia.Interop.SmIaInternalTI.SurroundingType.inText))
         Assert.AreEqual("", oDoc.GetTextBetweenAreas(2, 1))
         Assert.AreEqual("Findings: ", oDoc.GetTextBetweenAreas(-1, 1))
+        Dim oNested As WordDocument = Report.Open("Plan: follow [...] up. End.", "<ArrayOfAreaData>" &
+            "<AreaData><type>Autotext</type><id>1</id><from>6</from><to>22</to></AreaData>" &
+            "<AreaData><type>JumpPoint</type><id>2</id><from>13</from><to>18</to></AreaData></ArrayOfAreaData>")
+        Report.Selection(oNested).SetRange(8, 15)
+        Assert.AreEqual("llow ", CType(oNested.CreateAreaFromSelection(Nothing, Nothing), WordArea).Range.Text)
     End Sub
 
     <Test>
