@@ -32,8 +32,7 @@ Namespace TalleRia.InterActive.Editor.Internal
         Public MustOverride Sub SetCursorToStart() Implements IArea.SetCursorToStart
         Public MustOverride Sub SetCursorToEnd() Implements IArea.SetCursorToEnd
 
-        Public Overridable Sub OnAttributeChanged(ByVal key As String, ByVal val As String)
-        End Sub
+        Public MustOverride Sub OnAttributeChanged(ByVal key As String, ByVal val As String)
 
         Default Public Property Item(ByVal key As String) As String Implements IArea.Item
             Get

@@ -4,7 +4,7 @@ Imports TalleRia.InterActive.Editor.TextInterface
 
 Namespace TalleRia.InterActive.Editor.Internal
 
-    Public Class AreaCollection
+    Public MustInherit Class AreaCollection
         Implements IAreaCollection
 
         Protected Friend areaList As New ArrayList
@@ -42,49 +42,14 @@ Namespace TalleRia.InterActive.Editor.Internal
         End Sub
 
         ''' <summary>A view with other filter options over the same containers.</summary>
-        Public Overridable Function GetSlave(ByVal options As AreaFilterOptions) As AreaCollection
-            Dim oSlave As New AreaCollection
-            oSlave.Initialize(m_oDocument)
-            oSlave.FilterOptions = options
-            oSlave.areaList = areaList
-            oSlave.areaTable = areaTable
-            Return oSlave
-        End Function
+        Public MustOverride Function GetSlave(ByVal options As AreaFilterOptions) As AreaCollection
 
-        ''' <summary>
-        ''' The areas of the filtered types. Restricted to the selection, only areas that touch
-        ''' it are kept, widened to the document end going forwards or to its start going
-        ''' backwards; enclosing areas (reaching over both ends of the selection) can be left
-        ''' out. Sorted gives start order, longer areas first.
-        ''' </summary>
-        Public Overridable Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Dim o As AreaFilterOptions = m_oFilterOptions
-            Dim iFrom As Integer = 0, iTo As Integer = Integer.MaxValue
-            If o.RestrictToSelection AndAlso m_oDocument IsNot Nothing Then
-                iFrom = m_oDocument.SelectionStartPosition
-                iTo = m_oDocument.SelectionEndPosition
-                If o.ExpandDirection = Direction.Forwards Then iTo = Integer.MaxValue
-                If o.ExpandDirection = Direction.Backwards Then iFrom = 0
-            End If
-            Dim oResult As New List(Of Area)
-            For Each oArea As Area In areaList
-                If (oArea.Type And o.AreaTypes) = 0 Then Continue For
-                If o.RestrictToSelection Then
-                    If oArea.EndPosition < iFrom OrElse oArea.StartPosition > iTo Then Continue For
-                    If o.ExcludeEnclosingAreas AndAlso oArea.StartPosition <= iFrom AndAlso oArea.EndPosition >= iTo Then Continue For
-                End If
-                oResult.Add(oArea)
-            Next
-            If o.Sorted Then
-                oResult = oResult.OrderBy(Function(a) a.StartPosition).ThenByDescending(Function(a) a.EndPosition).ToList()
-            End If
-            Return oResult.GetEnumerator()
-        End Function
+        ''' <summary>The areas that the filter options let through.</summary>
+        Public MustOverride Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
 
         Public Class AreaFilterOptions
             Private ReadOnly m_eAreaTypes As AreaType
             Private ReadOnly m_bRestrictToSelection As Boolean
-            Private ReadOnly m_bSorted As Boolean
             Private ReadOnly m_eExpandDirection As Direction
             Private ReadOnly m_bExcludeEnclosingAreas As Boolean
             Private ReadOnly m_oFurtherOptions As Object
@@ -92,7 +57,6 @@ Namespace TalleRia.InterActive.Editor.Internal
             Public Sub New(ByVal areaTypes As AreaType, ByVal restrictToSelection As Boolean, ByVal sorted As Boolean, ByVal expandDirection As Direction, ByVal excludeEnclosingAreas As Boolean, ByVal furtherOptions As Object)
                 m_eAreaTypes = areaTypes
                 m_bRestrictToSelection = restrictToSelection
-                m_bSorted = sorted
                 m_eExpandDirection = expandDirection
                 m_bExcludeEnclosingAreas = excludeEnclosingAreas
                 m_oFurtherOptions = furtherOptions
@@ -107,12 +71,6 @@ Namespace TalleRia.InterActive.Editor.Internal
             Public ReadOnly Property RestrictToSelection() As Boolean
                 Get
                     Return m_bRestrictToSelection
-                End Get
-            End Property
-
-            Public ReadOnly Property Sorted() As Boolean
-                Get
-                    Return m_bSorted
                 End Get
             End Property
 

@@ -64,17 +64,9 @@ Namespace TalleRia.Internal.Log
 
     ''' <summary>Appends lines to the log file that SmIaTrace names.</summary>
     Public NotInheritable Class LogFile
-        Private Shared ReadOnly ms_oLock As New Object
-
         Public Shared Sub Write(ByVal level As TalleRia.InterActive.Internal.SmIaErrorLevel, ByVal source As String, ByVal text As String)
             Dim sLine As String = String.Format("{0:yyyy-MM-dd HH:mm:ss.fff} {1,-9} {2}: {3}{4}", DateTime.Now, level, source, text, Environment.NewLine)
-            SyncLock ms_oLock
-                Try
-                    File.AppendAllText(TalleRia.InterActive.Internal.SmIaTrace.GetLogFilePath(), sLine)
-                Catch ex As IOException
-                    ' A log line that cannot be written must not stop the editor.
-                End Try
-            End SyncLock
+            File.AppendAllText(TalleRia.InterActive.Internal.SmIaTrace.GetLogFilePath(), sLine)
         End Sub
     End Class
 

@@ -25,8 +25,7 @@ Namespace TalleRia.InterActive.Editor.Internal
 
         Public MustOverride Function Initialize(ByVal aWordDoc As Object, ByVal metadata As Object) As Boolean Implements ITextDocument.Initialize
 
-        Public Overridable Sub Dispose() Implements ITextDocument.Dispose
-        End Sub
+        Public MustOverride Sub Dispose() Implements ITextDocument.Dispose
 
         Public Overridable Property Id() As String Implements ITextDocument.Id
             Get
@@ -116,13 +115,8 @@ Namespace TalleRia.InterActive.Editor.Internal
         ''' </summary>
         Protected Sub LoadMetaData(ByVal metadata As String, ByRef data As AreaData())
             Dim oSerializer As New System.Xml.Serialization.XmlSerializer(GetType(AreaData()))
-            Dim oSettings As New System.Xml.XmlReaderSettings()
-            oSettings.DtdProcessing = System.Xml.DtdProcessing.Prohibit
-            oSettings.XmlResolver = Nothing
             Try
-                Using oReader As System.Xml.XmlReader = System.Xml.XmlReader.Create(New System.IO.StringReader(metadata), oSettings)
-                    data = CType(oSerializer.Deserialize(oReader), AreaData())
-                End Using
+                data = CType(oSerializer.Deserialize(New System.IO.StringReader(metadata)), AreaData())
             Catch ex As InvalidOperationException
                 Throw New IaException("Invalid metadata: " & ex.Message)
             End Try
@@ -137,32 +131,11 @@ Namespace TalleRia.InterActive.Editor.Internal
         Protected MustOverride Property SelectionStart() As Integer
         Protected MustOverride Property SelectionEnd() As Integer
 
-        Friend ReadOnly Property SelectionStartPosition() As Integer
-            Get
-                Return SelectionStart
-            End Get
-        End Property
-
-        Friend ReadOnly Property SelectionEndPosition() As Integer
-            Get
-                Return SelectionEnd
-            End Get
-        End Property
-
         Public MustOverride Function GetTextSelection(ByVal store As Boolean) As TextSelection
 
-        Public Overridable Sub StoreSelection() Implements ITextDocument.StoreSelection
-            textSel.Store()
-        End Sub
-
-        Public Overridable Function RestoreSelection() As Boolean Implements ITextDocument.RestoreSelection
-            textSel.Restore()
-            Return True
-        End Function
-
-        Public Overridable Function HasSelectionChanged() As Boolean Implements ITextDocument.HasSelectionChanged
-            Return textSel.HasSelectionChanged()
-        End Function
+        Public MustOverride Sub StoreSelection() Implements ITextDocument.StoreSelection
+        Public MustOverride Function RestoreSelection() As Boolean Implements ITextDocument.RestoreSelection
+        Public MustOverride Function HasSelectionChanged() As Boolean Implements ITextDocument.HasSelectionChanged
 
         Public MustOverride Sub ClearSelection(ByVal dir As Direction) Implements ITextDocument.ClearSelection
         Public MustOverride Function IsSelection() As Boolean Implements ITextDocument.IsSelection
@@ -214,11 +187,7 @@ Namespace TalleRia.InterActive.Editor.Internal
             data.Add(oData)
         End Sub
 
-        ''' <summary>Base form: the whole text counts as the full jump point.</summary>
-        Protected Overridable Sub SegmentJumpPointArea(ByVal text As String, ByVal area As IJumpPointAreaEx, ByVal pos As Integer, ByRef data As ArrayList)
-            If String.IsNullOrEmpty(text) Then Return
-            SegmentFullJumppoint(text, area, data)
-        End Sub
+        Protected MustOverride Sub SegmentJumpPointArea(ByVal text As String, ByVal area As IJumpPointAreaEx, ByVal pos As Integer, ByRef data As ArrayList)
 
         Private Sub AddJumppointSegment(ByVal text As String, ByVal area As IJumpPointAreaEx, ByVal type As SurroundingType, ByVal data As ArrayList)
             Dim oData As New SSurroundingData
