@@ -31,14 +31,27 @@ Namespace Microsoft.Office.Interop.Word
             End Get
         End Property
 
-        Public Property ActiveDocument As Document
-
         Public ReadOnly Property COMAddIns As Office.Core.COMAddIns = New Office.Core.COMAddIns()
 
-        ' Word turns some control characters of the text into plain ones; the stand-in's text
-        ' holds none of them.
+        ' Word's rules: 7 goes, or is a tab after a 13; 10 is a 13, or goes after a 13; 31, 172
+        ' and 182 go; 160, 176 and 183 are spaces.
         Public Function CleanString(ByVal [String] As String) As String
-            Return [String]
+            Dim sb As New Text.StringBuilder()
+            For i As Integer = 0 To [String].Length - 1
+                Dim afterCr As Boolean = i > 0 AndAlso [String](i - 1) = vbCr(0)
+                Select Case AscW([String](i))
+                    Case 7
+                        If afterCr Then sb.Append(vbTab)
+                    Case 10
+                        If Not afterCr Then sb.Append(vbCr)
+                    Case 31, 172, 182
+                    Case 160, 176, 183
+                        sb.Append(" "c)
+                    Case Else
+                        sb.Append([String](i))
+                End Select
+            Next
+            Return sb.ToString()
         End Function
     End Class
 
@@ -47,10 +60,7 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class Documents
-        Implements IEnumerable
-
         Private ReadOnly m_app As Application
-        Private ReadOnly m_list As New List(Of Document)
 
         Friend Sub New(ByVal app As Application)
             m_app = app
@@ -58,10 +68,7 @@ Namespace Microsoft.Office.Interop.Word
 
         ' A new document holds the final paragraph mark alone.
         Public Function Add() As Document
-            Dim d As New Document(m_app)
-            m_list.Add(d)
-            d.Activate()
-            Return d
+            Return New Document(m_app)
         End Function
 
         ' Opens a file that Document.Save wrote.
@@ -69,16 +76,6 @@ Namespace Microsoft.Office.Interop.Word
             Dim d As Document = Add()
             d.Load(CStr(FileName))
             Return d
-        End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_list.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return m_list.GetEnumerator()
         End Function
     End Class
 
@@ -145,22 +142,16 @@ Namespace Microsoft.Office.Interop.Word
             End Get
         End Property
 
-        Public Property Start As Integer
+        Public ReadOnly Property Start As Integer
             Get
                 Return m_anchor.S
             End Get
-            Set(ByVal value As Integer)
-                SetRange(value, Math.Max(value, m_anchor.E))
-            End Set
         End Property
 
-        Public Property [End] As Integer
+        Public ReadOnly Property [End] As Integer
             Get
                 Return m_anchor.E
             End Get
-            Set(ByVal value As Integer)
-                SetRange(Math.Min(value, m_anchor.S), value)
-            End Set
         End Property
 
         Public ReadOnly Property StoryType As WdStoryType

@@ -106,7 +106,7 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
 
         Public Sub Save()
-            IO.File.WriteAllText(FullName, Rtf.Write(Me, 0, Cells.Count - 1, True), Text.Encoding.ASCII)
+            IO.File.WriteAllText(FullName, Rtf.Write(Me, 0, Cells.Count, True), Text.Encoding.ASCII)
         End Sub
 
         ' Reads a file that Save wrote into this new document.
@@ -135,8 +135,8 @@ Namespace Microsoft.Office.Interop.Word
             Return content.Cells.Count
         End Function
 
+        ' Each document has its one window; there is nothing to bring to the front.
         Public Sub Activate()
-            m_app.ActiveDocument = Me
         End Sub
 
         ' Undoes the last change of text or format.
@@ -330,7 +330,7 @@ Namespace Microsoft.Office.Interop.Word
 
         Default Public ReadOnly Property Item(ByVal Index As Object) As Bookmark
             Get
-                Dim b As Bookmark = If(TypeOf Index Is String, Find(List, CStr(Index)), List.ElementAtOrDefault(CInt(Index) - 1))
+                Dim b As Bookmark = Find(List, CStr(Index))
                 If b Is Nothing Then Throw New System.Runtime.InteropServices.COMException("The requested member of the collection does not exist.")
                 Return b
             End Get
@@ -453,12 +453,6 @@ Namespace Microsoft.Office.Interop.Word
         End Property
 
         Public ReadOnly Property First As Section
-            Get
-                Return m_section
-            End Get
-        End Property
-
-        Public ReadOnly Property Last As Section
             Get
                 Return m_section
             End Get

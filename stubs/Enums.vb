@@ -1,5 +1,5 @@
 ' Stands in for Word, a host program that no machine here has: the Word enums that the library names.
-' Values follow the members' order of use only; nothing depends on Word's own numbers.
+' The values are Word's own numbers: the library stores and compares them (highlight colours).
 Namespace Microsoft.Office.Interop.Word
 
     Public Enum WdUnits
@@ -17,26 +17,12 @@ Namespace Microsoft.Office.Interop.Word
         wdByAuthor = -1
         wdAuto = 0
         wdBlack = 1
-        wdBlue = 2
-        wdTurquoise = 3
-        wdBrightGreen = 4
-        wdPink = 5
-        wdRed = 6
         wdYellow = 7
-        wdWhite = 8
-        wdDarkBlue = 9
-        wdTeal = 10
         wdGreen = 11
-        wdViolet = 12
-        wdDarkRed = 13
-        wdDarkYellow = 14
-        wdGray50 = 15
-        wdGray25 = 16
     End Enum
 
     Public Enum WdColor
         wdColorAutomatic = -16777216
-        wdColorBlack = 0
     End Enum
 
     Public Enum WdAnimation
@@ -45,7 +31,6 @@ Namespace Microsoft.Office.Interop.Word
 
     Public Enum WdUnderline
         wdUnderlineNone = 0
-        wdUnderlineSingle = 1
     End Enum
 
     Public Enum WdStoryType
@@ -69,7 +54,6 @@ Namespace Microsoft.Office.Interop.Word
     End Enum
 
     Public Enum WdViewType
-        wdNormalView = 1
         wdPrintView = 3
     End Enum
 
@@ -92,12 +76,10 @@ Namespace Microsoft.Office.Interop.Word
 
     Public Enum WdReplace
         wdReplaceNone = 0
-        wdReplaceOne = 1
         wdReplaceAll = 2
     End Enum
 
     Public Enum WdFindWrap
-        wdFindStop = 0
         wdFindContinue = 1
     End Enum
 

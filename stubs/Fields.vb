@@ -99,18 +99,6 @@ Namespace Microsoft.Office.Interop.Word
             Next
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_list.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal Index As Integer) As Field
-            Get
-                Return m_list(Index - 1)
-            End Get
-        End Property
-
         ' The field replaces the range: its code is the type's keyword and Text; a document
         ' variable field shows the variable's value as its result.
         Public Function Add(ByVal Range As Range, Optional ByVal Type As Object = Nothing, Optional ByVal Text As Object = Nothing, Optional ByVal PreserveFormatting As Object = Nothing) As Field
@@ -199,62 +187,18 @@ Namespace Microsoft.Office.Interop.Word
         End Function
     End Class
 
-    Public Class Variable
-        Private ReadOnly m_doc As Document
-
-        Friend Sub New(ByVal doc As Document, ByVal name As String)
-            m_doc = doc
-            Me.Name = name
-        End Sub
-
-        Public ReadOnly Property Name As String
-
-        Public Property Value As String
-            Get
-                Return m_doc.VariableValues(Name)
-            End Get
-            Set(ByVal v As String)
-                m_doc.VariableValues(Name) = v
-            End Set
-        End Property
-
-        Public Sub Delete()
-            m_doc.VariableValues.Remove(Name)
-        End Sub
-    End Class
-
     Public Class Variables
-        Implements IEnumerable
-
         Private ReadOnly m_doc As Document
 
         Friend Sub New(ByVal doc As Document)
             m_doc = doc
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_doc.VariableValues.Count
-            End Get
-        End Property
-
         ' A name that is taken already throws, as in Word.
-        Public Function Add(ByVal Name As String, Optional ByVal Value As Object = Nothing) As Variable
+        Public Sub Add(ByVal Name As String, Optional ByVal Value As Object = Nothing)
             If m_doc.VariableValues.ContainsKey(Name) Then Throw New System.Runtime.InteropServices.COMException("The variable already exists: " & Name)
             m_doc.VariableValues(Name) = If(Value Is Nothing, "", CStr(Value))
-            Return New Variable(m_doc, Name)
-        End Function
-
-        Default Public ReadOnly Property Item(ByVal Index As Object) As Variable
-            Get
-                If Not m_doc.VariableValues.ContainsKey(CStr(Index)) Then Throw New System.Runtime.InteropServices.COMException("The requested member of the collection does not exist.")
-                Return New Variable(m_doc, CStr(Index))
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return m_doc.VariableValues.Keys.Select(Function(k) New Variable(m_doc, k)).ToList().GetEnumerator()
-        End Function
+        End Sub
     End Class
 
 End Namespace

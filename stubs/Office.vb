@@ -3,11 +3,7 @@
 Namespace Microsoft.Office.Core
 
     Public Enum MsoDocProperties
-        msoPropertyTypeNumber = 1
-        msoPropertyTypeBoolean = 2
-        msoPropertyTypeDate = 3
         msoPropertyTypeString = 4
-        msoPropertyTypeFloat = 5
     End Enum
 
     Public Class DocumentProperty
@@ -28,8 +24,6 @@ Namespace Microsoft.Office.Core
     End Class
 
     Public Class DocumentProperties
-        Implements IEnumerable
-
         Friend ReadOnly List As New List(Of DocumentProperty)
 
         Private Function Find(ByVal name As String) As DocumentProperty
@@ -45,12 +39,6 @@ Namespace Microsoft.Office.Core
             End Get
         End Property
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
-
         ' A name that is taken already throws.
         Public Function Add(ByVal Name As String, ByVal LinkToContent As Boolean, ByVal Type As MsoDocProperties, ByVal Value As Object) As DocumentProperty
             If Find(Name) IsNot Nothing Then Throw New ArgumentException("The property already exists: " & Name)
@@ -58,19 +46,13 @@ Namespace Microsoft.Office.Core
             List.Add(p)
             Return p
         End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.ToList().GetEnumerator()
-        End Function
     End Class
 
     Public Class COMAddIn
-        Friend Sub New(ByVal progId As String, ByVal obj As Object)
-            Me.ProgId = progId
+        Friend Sub New(ByVal obj As Object)
             Me.Object = obj
         End Sub
 
-        Public ReadOnly Property ProgId As String
         Public Property Connect As Boolean
         Public ReadOnly Property [Object] As Object
     End Class
@@ -91,7 +73,7 @@ Namespace Microsoft.Office.Core
                     Catch ex As Exception
                         Throw New System.Runtime.InteropServices.COMException("No add-in answers to " & name, ex)
                     End Try
-                    a = New COMAddIn(name, obj)
+                    a = New COMAddIn(obj)
                     m_made(name) = a
                 End If
                 Return a

@@ -49,12 +49,6 @@ Namespace Microsoft.Office.Interop.Word
             End Get
         End Property
 
-        Public ReadOnly Property Document As Document
-            Get
-                Return Doc
-            End Get
-        End Property
-
         Public ReadOnly Property Application As Application
             Get
                 Return Doc.Application
@@ -202,16 +196,10 @@ Namespace Microsoft.Office.Interop.Word
             Return starts
         End Function
 
-        Public Property Font As Font
+        Public ReadOnly Property Font As Font
             Get
                 Return New Font(Me)
             End Get
-            Set(ByVal value As Font)
-                Dim target As New Font(Me)
-                For Each kv As KeyValuePair(Of String, Object) In value.Values
-                    target.SetValue(kv.Key, kv.Value)
-                Next
-            End Set
         End Property
 
         Public Property HighlightColorIndex As WdColorIndex
@@ -333,19 +321,11 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class Characters
-        Implements IEnumerable
-
         Private ReadOnly m_list As List(Of Range)
 
         Friend Sub New(ByVal list As List(Of Range))
             m_list = list
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_list.Count
-            End Get
-        End Property
 
         Public ReadOnly Property First As Range
             Get
@@ -358,10 +338,6 @@ Namespace Microsoft.Office.Interop.Word
                 Return m_list.Last()
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return m_list.GetEnumerator()
-        End Function
     End Class
 
     ' The stand-in has no tables; the types exist for the code that walks them.
@@ -685,11 +661,6 @@ Namespace Microsoft.Office.Interop.Word
                 Return True
             End If
             Dim hit As Integer() = If(forwards, matches.First(), matches.Last())
-            If mode = WdReplace.wdReplaceOne Then
-                doc.DeleteCells(hit(0), hit(1))
-                doc.InsertText(hit(0), If(replaceText, ""))
-                hit(1) = hit(0) + If(replaceText, "").Length
-            End If
             m_range.SetRange(hit(0), hit(1))
             Return True
         End Function
