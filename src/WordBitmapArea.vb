@@ -37,10 +37,10 @@ Public Class WordBitmapArea
         Dim bInsertAtSelection As Boolean = (range.Start = Me.IaDoc.SelectionRange.Start AndAlso _
           Me.IaDoc.SelectionRange.Start = Me.IaDoc.SelectionRange.End)
         ' With LinkToFile False and SaveWithDocument True the image is stored in the document
-        ' instead of being linked. The picture's range is then passed to RestoreArea.
+        ' instead of being linked. The area's bookmark is then put over the picture.
         Dim inlineShape As Microsoft.Office.Interop.Word.InlineShape = _
           range.InlineShapes.AddPicture(bitmapFile, False, True, WordHelper.ToObj(range))
-        Me.RestoreArea(inlineShape.Range)
+        Me.AdjustBookmarks(inlineShape.Range, Me.BookmarkName, "", False)
 
         If bInsertAtSelection Then
           ' in Special Case of No Selection, move cursor to the end of inserted char

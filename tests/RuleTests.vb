@@ -83,4 +83,27 @@ Public Class RuleTests
         Assert.IsTrue(oDoc.WordDoc.Range.Text.Contains("follow up."))
     End Sub
 
+    <Test>
+    Public Sub TextSetIntoAnAreaStaysOutOfTheAreaBeside()
+        Dim oDoc As WordDocument = Report.Open("Plan: follow up.Next week", "<ArrayOfAreaData>" &
+            "<AreaData><type>Autotext</type><id>1</id><from>6</from><to>16</to></AreaData>" &
+            "<AreaData><type>Dictation</type><id>2</id><from>16</from><to>25</to></AreaData></ArrayOfAreaData>")
+        CType(oDoc.GetArea(1), WordAutotextArea).SetAutotextFromString("xyz", True, True)
+        Assert.AreEqual("1:7-10 2:11-20", Report.Areas(oDoc.AllAreas(True)))
+        oDoc = Report.Open("Hx: coughfor two days.", "<ArrayOfAreaData>" &
+            "<AreaData><type>Dictation</type><id>1</id><from>4</from><to>9</to></AreaData>" &
+            "<AreaData><type>Autotext</type><id>2</id><from>9</from><to>22</to></AreaData></ArrayOfAreaData>")
+        CType(oDoc.GetArea(1), WordDictationArea).SetText("fever and cough ")
+        Assert.AreEqual("1:4-20 2:20-33", Report.Areas(oDoc.AllAreas(True)))
+        oDoc = Report.Open("Findings: lungs clear.", "<ArrayOfAreaData>" &
+            "<AreaData><type>Dictation</type><id>1</id><from>10</from><to>22</to></AreaData></ArrayOfAreaData>")
+        Dim oSplit As ISplitInfo = Nothing
+        Dim oBitmap As WordBitmapArea = CType(oDoc.InsertAreaAt(AreaType.BitmapArea, 15, oSplit, Nothing), WordBitmapArea)
+        oBitmap.SetBitmap(IO.Path.GetTempFileName())
+        Dim oRight As WordDictationArea = CType(oDoc.GetArea(oSplit.NewAreaIds(oSplit.NewAreaIds.Length - 1)), WordDictationArea)
+        Assert.AreEqual({16, 23}, {oRight.StartPosition, oRight.EndPosition})
+        oRight.SetText("fine.")
+        Assert.AreEqual({15, 16, 1}, {oBitmap.StartPosition, oBitmap.EndPosition, oDoc.WordDoc.Range.InlineShapes.Count})
+    End Sub
+
 End Class
