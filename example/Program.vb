@@ -22,7 +22,6 @@ Module Program
         Catch ex As Exception
             Console.WriteLine("   bad metadata refused: {0}", ex.Message)
         End Try
-        Console.WriteLine("   no VSTO add-in or manifest here, the COM add-in made a {0}", oDoc.GetType().Name)
         Try
             WordDocument.CreateFactory(oApp.Documents.Open(args(0)), sMetadata, IO.Path.GetTempPath(), False)
         Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
@@ -31,18 +30,19 @@ Module Program
         Console.WriteLine("2. Find areas")
         Dim oFirst As WordDictationArea = CType(oDoc.GetArea(1), WordDictationArea)
         Console.WriteLine("   GetArea(1): {0}, GetArea(99): {1}", oFirst.Range.Text, If(oDoc.GetArea(99) Is Nothing, "Nothing", "found"))
+        Dim oSecond As WordDictationArea = CType(oDoc.GetArea(2), WordDictationArea)
         Dim iCount As Integer = 0
-        For Each oArea As WordArea In oWord.GetAreas(oWord.WordDoc.Range(0, 30), AreaType.Dictation, False)
+        For Each oArea As WordArea In oWord.GetAreas(oWord.WordDoc.Range(0, oSecond.StartPosition), AreaType.Dictation, False)
             iCount += 1
         Next
-        Console.WriteLine("   dictation areas in 0-30: {0}", iCount)
-        oWord.WordDoc.ActiveWindow.Selection.SetRange(40, 40)
+        Console.WriteLine("   dictation areas in 0-{0}, before area 2: {1}", oSecond.StartPosition, iCount)
+        Dim iCursor As Integer = (oSecond.StartPosition + oSecond.EndPosition) \ 2
+        oWord.WordDoc.ActiveWindow.Selection.SetRange(iCursor, iCursor)
         Dim ePos As CursorPosition
         Dim oCurrent As IArea = oDoc.GetCurrentArea(ePos)
-        Console.WriteLine("   current area at 40: {0} ({1}); relative to area 1: {2}; valid: {3}", oCurrent.Id, ePos, oDoc.GetRelativeCursorPos(1), oDoc.IsCursorInValidArea())
+        Console.WriteLine("   current area at {0}: {1} ({2}); relative to area 1: {3}; valid: {4}", iCursor, oCurrent.Id, ePos, oDoc.GetRelativeCursorPos(1), oDoc.IsCursorInValidArea())
 
         Console.WriteLine("3. Dictation areas")
-        Dim oSecond As WordDictationArea = CType(oDoc.GetArea(2), WordDictationArea)
         oSecond.SetText("no acute findings.")
         Console.WriteLine("   SetText: '{0}', Length {1}", oSecond.Range.Text, oSecond.Length)
         oSecond.SetTextFromTo("chronic", 3, 8)
@@ -52,9 +52,10 @@ Module Program
         Dim iStart, iEnd As Integer, bBefore As Boolean
         oSecond.GetSelection(iStart, iEnd, bBefore)
         Console.WriteLine("   selection {0}-{1}, SelectionStart {2}, SelectionEnd {3}", iStart, iEnd, oSecond.SelectionStart, oSecond.SelectionEnd)
-        oWord.WordDoc.ActiveWindow.Selection.SetRange(0, 0)
+        iCursor = Math.Max(0, oFirst.StartPosition - 1)
+        oWord.WordDoc.ActiveWindow.Selection.SetRange(iCursor, iCursor)
         oFirst.GetSelection(iStart, iEnd, bBefore)
-        Console.WriteLine("   cursor outside area 1: {0}-{1}, before it: {2}", iStart, iEnd, bBefore)
+        Console.WriteLine("   cursor at {0}, outside area 1: {1}-{2}, before it: {3}", iCursor, iStart, iEnd, bBefore)
         Console.WriteLine("4. Autotexts")
         Dim oAutotext As WordAutotextArea = CType(oDoc.GetArea(3), WordAutotextArea)
         oAutotext.SetAutotextFromString("review in clinic.", False, False)
@@ -65,10 +66,10 @@ Module Program
         Console.WriteLine("   after Check: still an area: {0}", oAutotext.Exists)
         AutotextFromMemory(oApp, oWord, oAutotext, sFolder)
         JumpPoints(oWord)
-        BitmapAndHybrid(oWord, sFolder)
-        SplitDeleteShow(oWord)
+        Dim aIds() As Integer = BitmapAndHybrid(oWord, sFolder)
+        SplitDeleteShow(oWord, aIds(0), aIds(1), aIds(2))
         CursorAndSelection(oWord)
-        Surroundings(oWord)
+        Surroundings(oWord, aIds(2))
         MemoryAndFile(oApp, oWord)
         Identity(oWord)
         Return 0
@@ -102,10 +103,13 @@ Module Program
         Console.WriteLine("   CleanupJPFields with no fields keeps '{0}'", oWord.WordDoc.Range(oJump.Range.Start, oJump.Range.End).Text)
     End Sub
 
-    Private Sub BitmapAndHybrid(ByVal oWord As WordDocument, ByVal sFolder As String)
+    ' Returns the ids of the part of area 1 right of the bitmap, of the hybrid area and of the
+    ' part of area 2 right of it.
+    Private Function BitmapAndHybrid(ByVal oWord As WordDocument, ByVal sFolder As String) As Integer()
         Console.WriteLine("6. Bitmap and hybrid areas")
         Dim oSplit As ISplitInfo = Nothing, oDeletion As IDeletionInfo = Nothing
-        Dim oBitmap As WordBitmapArea = CType(oWord.InsertAreaAt(AreaType.BitmapArea, oWord.GetArea(1).Range.Start + 5, oSplit, oDeletion), WordBitmapArea)
+        Dim oFirst As WordArea = oWord.GetArea(1)
+        Dim oBitmap As WordBitmapArea = CType(oWord.InsertAreaAt(AreaType.BitmapArea, (oFirst.StartPosition + oFirst.EndPosition) \ 2, oSplit, oDeletion), WordBitmapArea)
         Console.WriteLine("   bitmap area {0} inserted, area 1 split into {1}", oBitmap.Id, If(oSplit Is Nothing, "nothing", String.Join(",", oSplit.NewAreaIds)))
         Try
             oBitmap.SetBitmap(IO.Path.Combine(sFolder, "missing.bmp"))
@@ -120,31 +124,41 @@ Module Program
         Dim oHybrid As IHybridArea = oWord.CreateAreaFromSelection(oLeft, oRight)
         Console.WriteLine("   hybrid area {0} over '{1}'", oHybrid.Id, CType(oHybrid, WordArea).Range.Text)
         PrintAreas(oWord)
-    End Sub
+        Dim oAfter As ISplitInfo = If(oRight, oLeft)
+        Return New Integer() {LastNewId(oSplit), oHybrid.Id, LastNewId(oAfter)}
+    End Function
+
+    Private Function LastNewId(ByVal oSplit As ISplitInfo) As Integer
+        Return oSplit.NewAreaIds(oSplit.NewAreaIds.Length - 1)
+    End Function
 
     Private Function Describe(ByVal oSplit As ISplitInfo) As String
         If oSplit Is Nothing Then Return "no split"
         Return String.Format("area {0} -> new {1} at {2}", oSplit.AreaId, String.Join(",", oSplit.NewAreaIds), String.Join(",", oSplit.SplitPositions))
     End Function
 
-    Private Sub SplitDeleteShow(ByVal oWord As WordDocument)
+    Private Sub SplitDeleteShow(ByVal oWord As WordDocument, ByVal iFirstPart As Integer, ByVal iHybrid As Integer, ByVal iSecondPart As Integer)
         Console.WriteLine("7. Split, delete, hide and show")
-        Dim oArea As WordArea = oWord.GetArea(8)
-        Console.WriteLine("   SplitArea(8, 3): {0}", Describe(oWord.SplitArea(8, 3, True)))
+        Console.WriteLine("   SplitArea({0}, 3): {1}", iFirstPart, Describe(oWord.SplitArea(iFirstPart, 3, True)))
         Dim oDeletion As IDeletionInfo = Nothing
-        Console.WriteLine("   SplitArea at {0}: {1}", oWord.GetArea(11).StartPosition + 4, Describe(oWord.SplitArea(oWord.GetArea(11).StartPosition + 4, oDeletion)))
+        Dim iPos As Integer = oWord.GetArea(iSecondPart).StartPosition + 4
+        Dim oSplit As ISplitInfo = oWord.SplitArea(iPos, oDeletion)
+        Console.WriteLine("   SplitArea at {0}: {1}", iPos, Describe(oSplit))
         Console.WriteLine("   SplitArea outside any dictation area: {0}", Describe(oWord.SplitArea(2, oDeletion)))
         Dim oKeep As WordArea = oWord.GetArea(2)
-        Dim sText As String = oKeep.Range.Text
+        Dim sText As String = oKeep.Range.Text, iStart As Integer = oKeep.StartPosition, iEnd As Integer = oKeep.EndPosition
         oKeep.Delete(False)
-        Console.WriteLine("   Delete(False) on area 2: still an area: {0}, text '{1}' stays: {2}", oKeep.Exists, sText, oWord.WordDoc.Range.Text.Contains(sText))
-        Dim oDrop As WordArea = oWord.GetArea(10)
+        Console.WriteLine("   Delete(False) on area 2: still an area: {0}, text '{1}' stays: {2}", oKeep.Exists, sText, oWord.WordDoc.Range(iStart, iEnd).Text = sText)
+        Dim oDrop As WordArea = oWord.GetArea(iHybrid)
         sText = oDrop.Range.Text
+        iStart = oDrop.StartPosition
+        iEnd = oDrop.EndPosition
         oDrop.Delete(True)
-        Console.WriteLine("   Delete(True) on area 10: text '{0}' gone: {1}", sText, Not oWord.WordDoc.Range.Text.Contains(sText))
-        Dim oHide As WordArea = oWord.GetArea(13)
+        Console.WriteLine("   Delete(True) on area {0}: text '{1}' gone: {2}", iHybrid, sText, oWord.WordDoc.Range(iStart, iEnd).Text <> sText)
+        Dim iLastPart As Integer = LastNewId(oSplit)
+        Dim oHide As WordArea = oWord.GetArea(iLastPart)
         oHide.Show(False)
-        Console.WriteLine("   Show(False) on area 13: Visible {0}, text '{1}', hidden: {2}", oHide.Visible, oHide.Range.Text, oWord.IsAreaHidden(13))
+        Console.WriteLine("   Show(False) on area {0}: Visible {1}, text '{2}', hidden: {3}", iLastPart, oHide.Visible, oHide.Range.Text, oWord.IsAreaHidden(iLastPart))
         oHide.Show(True)
         Console.WriteLine("   Show(True): Visible {0}, text '{1}'", oHide.Visible, oHide.Range.Text)
         Dim oFirst As WordArea = oWord.GetArea(1)
@@ -168,7 +182,7 @@ Module Program
         oWord.GetActualCursorPosition(iStart, iEnd)
         Console.WriteLine("   SetActualCursorPosition(12, 20) -> {0}-{1}, IsSelection {2}", iStart, iEnd, oWord.IsSelection())
         oWord.StoreSelection()
-        Console.Write("   stored; unchanged: {0}", oWord.HasSelectionChanged())
+        Console.Write("   stored; changed: {0}", oWord.HasSelectionChanged())
         oWord.SetActualCursorPosition(3, 3)
         Console.Write(", after moving: {0}", oWord.HasSelectionChanged())
         Console.WriteLine(", RestoreSelection {0}", oWord.RestoreSelection())
@@ -190,15 +204,16 @@ Module Program
         oWord.GetActualCursorPosition(iStart, iEnd)
         Console.WriteLine("   Restore -> {0}-{1}", iStart, iEnd)
         oWord.SetActualCursorPosition(0, 0)
-        Console.Write("   FindText 'Plan' forward: {0}", oWord.FindText("plan", Direction.Forwards))
+        Dim sWord As String = Text.RegularExpressions.Regex.Match(oWord.WordDoc.Range.Text, "\w+").Value
+        Console.Write("   FindText '{0}' forward: {1}", sWord.ToLower(), oWord.FindText(sWord.ToLower(), Direction.Forwards))
         oWord.GetActualCursorPosition(iStart, iEnd)
         Console.WriteLine(" at {0}-{1}; 'absent' found: {2}", iStart, iEnd, oWord.FindText("absent", Direction.Forwards))
     End Sub
 
-    Private Sub Surroundings(ByVal oWord As WordDocument)
+    Private Sub Surroundings(ByVal oWord As WordDocument, ByVal iPart As Integer)
         Console.WriteLine("9. Surroundings")
         Dim sText As String = Nothing, iPos As Integer
-        oWord.SetActualCursorPosition(oWord.GetArea(11).StartPosition, oWord.GetArea(11).StartPosition)
+        oWord.SetActualCursorPosition(oWord.GetArea(iPart).StartPosition, oWord.GetArea(iPart).StartPosition)
         oWord.GetCursorSurroundings(2, 2, sText, iPos)
         Console.WriteLine("   GetCursorSurroundings(2, 2): '{0}' cursor at {1}", sText, iPos)
         oWord.GetAreaSurroundings(1, 2, 3, sText, iPos)
@@ -209,12 +224,12 @@ Module Program
             Console.WriteLine("   unknown area refused: {0}", ex.Message)
         End Try
         Dim aLeft() As TalleRia.Interop.SmIaInternalTI.SSurroundingData = Nothing, aRight() As TalleRia.Interop.SmIaInternalTI.SSurroundingData = Nothing
-        oWord.GetSurroundings(oWord.GetArea(11).StartPosition, oWord.GetArea(11).StartPosition, 3, 3, aLeft, aRight)
+        oWord.GetSurroundings(oWord.GetArea(iPart).StartPosition, oWord.GetArea(iPart).StartPosition, 3, 3, aLeft, aRight)
         For Each oData As TalleRia.Interop.SmIaInternalTI.SSurroundingData In aLeft.Concat(aRight)
             Console.WriteLine("   GetSurroundings: '{0}' {1} area {2}", oData.text, oData.type, oData.areaId)
         Next
-        Console.WriteLine("   GetTextBetweenAreas(1, 11): '{0}'", oWord.GetTextBetweenAreas(1, 11))
-        Console.WriteLine("   GetTextBetweenAreas(11, 1): '{0}'", oWord.GetTextBetweenAreas(11, 1))
+        Console.WriteLine("   GetTextBetweenAreas(1, {0}): '{1}'", iPart, oWord.GetTextBetweenAreas(1, iPart))
+        Console.WriteLine("   GetTextBetweenAreas({0}, 1): '{1}'", iPart, oWord.GetTextBetweenAreas(iPart, 1))
     End Sub
 
     Private Sub PrintAreas(ByVal oWord As WordDocument)
