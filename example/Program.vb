@@ -144,7 +144,7 @@ Module Program
         Dim iPos As Integer = oWord.GetArea(iSecondPart).StartPosition + 4
         Dim oSplit As ISplitInfo = oWord.SplitArea(iPos, oDeletion)
         Console.WriteLine("   SplitArea at {0}: {1}", iPos, Describe(oSplit))
-        Console.WriteLine("   SplitArea outside any dictation area: {0}", Describe(oWord.SplitArea(2, oDeletion)))
+        Console.WriteLine("   SplitArea outside any dictation area: {0}", Describe(oWord.SplitArea(Math.Max(0, oWord.GetArea(1).StartPosition - 1), oDeletion)))
         Dim oKeep As WordArea = oWord.GetArea(2)
         Dim sText As String = oKeep.Range.Text, iStart As Integer = oKeep.StartPosition, iEnd As Integer = oKeep.EndPosition
         oKeep.Delete(False)
