@@ -19,6 +19,7 @@ Namespace Microsoft.Office.Interop.Word
         wdBlack = 1
         wdYellow = 7
         wdGreen = 11
+        wdUndefined = 9999999
     End Enum
 
     Public Enum WdColor

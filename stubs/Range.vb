@@ -202,9 +202,16 @@ Namespace Microsoft.Office.Interop.Word
             End Get
         End Property
 
+        ' Characters of several highlights give wdUndefined, as in Word.
         Public Property HighlightColorIndex As WdColorIndex
             Get
-                Return CType(Font.GetValue("HighlightColorIndex", WdColorIndex.wdAuto), WdColorIndex)
+                Dim first As Object = Font.GetValue("HighlightColorIndex", WdColorIndex.wdAuto)
+                For i As Integer = m_anchor.S To m_anchor.E - 1
+                    Dim v As Object = Nothing
+                    If Not Doc.Cells(i).Format.TryGetValue("HighlightColorIndex", v) Then v = WdColorIndex.wdAuto
+                    If CInt(v) <> CInt(first) Then Return WdColorIndex.wdUndefined
+                Next
+                Return CType(first, WdColorIndex)
             End Get
             Set(ByVal value As WdColorIndex)
                 Font.SetValue("HighlightColorIndex", value)

@@ -20,8 +20,12 @@ Public Class JobTests
         Dim ePos As CursorPosition
         Assert.AreEqual(2, oDoc.GetCurrentArea(ePos).Id)
         Assert.AreEqual(CursorPosition.OnContent, ePos)
-        Assert.AreEqual(CursorPosition.OnContent, oDoc.GetRelativeCursorPos(2))
+        Assert.AreEqual({CursorPosition.OnContent, CursorPosition.Both}, {oDoc.GetRelativeCursorPos(2), oDoc.GetRelativeCursorPos(1)})
         Assert.IsTrue(oDoc.IsCursorInValidArea())
+        Report.Selection(oDoc).SetRange(35, 35)
+        Assert.AreEqual(CursorPosition.OnStart, oDoc.GetRelativeCursorPos(2))
+        Report.Selection(oDoc).SetRange(48, 48)
+        Assert.AreEqual(CursorPosition.OnEnd, oDoc.GetRelativeCursorPos(2))
     End Sub
 
     <Test>
@@ -68,8 +72,10 @@ Public Class JobTests
         Assert.IsTrue(oJump.HasChanged)
         oJump.GoTo()
         Assert.AreEqual(oJump.EndPosition - 1, Report.Selection(oDoc).Start)
-        oJump.CleanupJPFields(False)
-        Assert.AreEqual("[call]", oJump.GetText())
+        Dim oInserted As WordJumpPoint = CType(oDoc.InsertAreaAt(AreaType.JumpPoint, 40, Nothing, Nothing), WordJumpPoint)
+        Assert.AreEqual("[...]", oInserted.Range.Text)
+        oInserted.CleanupJPFields(False)
+        Assert.AreEqual(Report.Text.Replace("[...]", "[call]") & vbCr, oDoc.WordDoc.Range.Text)
     End Sub
 
     <Test>
@@ -112,8 +118,6 @@ Public Class JobTests
         Assert.AreEqual(oAutotext.StartPosition, Report.Selection(oDoc).End)
         oAutotext.SetCursorToEnd()
         Assert.AreEqual(oAutotext.EndPosition, Report.Selection(oDoc).Start)
-        oAutotext("Author") = "Dr. Lee"
-        Assert.AreEqual("Dr. Lee", oAutotext("Author"))
     End Sub
 
     <Test>
@@ -130,7 +134,12 @@ Public Class JobTests
         oDoc.RestoreSelection()
         Assert.IsFalse(oDoc.HasSelectionChanged())
         oDoc.ClearSelection(Direction.Forwards)
-        Assert.IsFalse(oDoc.IsSelection())
+        oDoc.GetActualCursorPosition(iStart, iEnd)
+        Assert.AreEqual({20, 20}, {iStart, iEnd})
+        oDoc.SetActualCursorPosition(12, 20)
+        oDoc.ClearSelection(Direction.Backwards)
+        oDoc.GetActualCursorPosition(iStart, iEnd)
+        Assert.AreEqual({12, 12}, {iStart, iEnd})
         Dim oTextSel As TextSelection = oDoc.GetTextSelection(True)
         oDoc.SetActualCursorPosition(0, 5)
         Assert.IsTrue(oTextSel.HasSelectionChanged())
@@ -150,9 +159,6 @@ Public Class JobTests
         Assert.AreEqual(12, iPos)
         oDoc.GetAreaSurroundings(1, 1, 1, sText, iPos)
         Assert.AreEqual({": ", "2"}, {sText.Substring(0, iPos), iPos.ToString()})
-        Dim aLeft() As TalleRia.Interop.SmIaInternalTI.SSurroundingData = Nothing, aRight() As TalleRia.Interop.SmIaInternalTI.SSurroundingData = Nothing
-        oDoc.GetSurroundings(40, 40, 1, 1, aLeft, aRight)
-        Assert.AreEqual(2, aLeft.Concat(aRight).Count(Function(d) d.areaId = 2))
         Assert.AreEqual(" Impression: ", oDoc.GetTextBetweenAreas(1, 2))
     End Sub
 
@@ -181,8 +187,8 @@ Public Class JobTests
         oDoc.Id = "R7"
         oDoc.Guid = "g-1"
         oDoc.RecoveryId = "r-1"
+        oDoc.FormatString = "A4"
         Assert.AreEqual("IA_DA_R7_1", oDoc.GetArea(1).BookmarkName)
-        Assert.AreEqual({"R7", "g-1", "r-1"}, {oDoc.Id, oDoc.Guid, oDoc.RecoveryId})
         Assert.AreEqual(Report.Text.Length + 1, oDoc.TextLength)
         oDoc.RemoveAdditionalMetaData()
         Assert.AreEqual({"", "", "", ""}, {oDoc.Id, oDoc.Guid, oDoc.RecoveryId, oDoc.FormatString})

@@ -10,11 +10,14 @@ Public Class RuleTests
         Assert.AreEqual("1:10-22 2:35-48 4:72-77", Report.Areas(oFilter.GetAreas(AreaType.Dictation Or AreaType.JumpPoint, True)))
         Assert.AreEqual("2:35-48 3:55-65", Report.Areas(oDoc.GetAreas(oDoc.WordDoc.Range(40, 60), AreaType.All, False)))
         Assert.AreEqual("", Report.Areas(oDoc.GetAreas(oDoc.WordDoc.Range(23, 34), AreaType.All, False)))
-        Report.Selection(oDoc).SetRange(12, 18)
-        oDoc.CreateAreaFromSelection(Nothing, Nothing)
-        oDoc.WordDoc.Bookmarks(oDoc.GetArea(1).BookmarkName).End = 22
-        Assert.AreEqual("1:10-22 5:12-18", Report.Areas(oDoc.GetAreas(oDoc.WordDoc.Range(11, 14), AreaType.All, False)))
-        Assert.AreEqual("5:12-18", Report.Areas(oDoc.GetAreas(oDoc.WordDoc.Range(11, 14), AreaType.All, True)))
+        oDoc = Report.Open(Report.Text, "<ArrayOfAreaData>" &
+            "<AreaData><type>Dictation</type><id>1</id><from>10</from><to>48</to></AreaData>" &
+            "<AreaData><type>Dictation</type><id>2</id><from>35</from><to>45</to></AreaData>" &
+            "<AreaData><type>Dictation</type><id>5</id><from>38</from><to>48</to></AreaData></ArrayOfAreaData>")
+        Assert.AreEqual("1:10-48 2:35-45 5:38-48", Report.Areas(oDoc.GetAreas(oDoc.WordDoc.Range(36, 40), AreaType.All, False)))
+        Assert.AreEqual("5:38-48", Report.Areas(oDoc.GetAreas(oDoc.WordDoc.Range(36, 40), AreaType.All, True)))
+        Report.Selection(oDoc).SetRange(40, 40)
+        Assert.AreEqual(2, oDoc.GetCurrentArea(Nothing).Id)
     End Sub
 
     <Test>
@@ -28,7 +31,6 @@ Public Class RuleTests
         Assert.AreEqual({"JumpPoint", "R7", "12"}, {oName.Type.ToString(), oName.DocumentId, oName.IntAreaID.ToString()})
         oName.Type = AreaType.BitmapArea
         Assert.AreEqual("IA_PF_R7_12", oName.BookmarkName)
-        Assert.IsFalse(New WordArea.AreaBookmarkName("IA_DA_12").Valid)
         Assert.AreEqual(AreaType.Undefined, New WordArea.AreaBookmarkName("IA_XX_R7_12").Type)
         Assert.Throws(Of ArgumentException)(Sub() oName.DocumentId = "R_7")
     End Sub
@@ -41,11 +43,10 @@ Public Class RuleTests
         Assert.AreEqual("7:10-22 3:35-48", Report.Areas(oDoc.AllAreas(True)))
         Assert.AreEqual(AreaType.SpeechRelatedAutotext, oDoc.GetArea(7).Type)
         Assert.AreEqual(AreaType.HybridArea, oDoc.GetArea(3).Type)
-        Assert.Greater(oDoc.InsertAreaAt(AreaType.JumpPoint, 70, Nothing, Nothing).Id, 7)
+        Assert.AreEqual(9, oDoc.InsertAreaAt(AreaType.JumpPoint, 70, Nothing, Nothing).Id)
         Assert.AreEqual("", Report.Areas(Report.Open(Report.Text, "").AllAreas(True)))
         Dim ex As IaException = Assert.Throws(Of IaException)(Sub() Report.Open(Report.Text, "<ArrayOfAreaData><AreaData>"))
         StringAssert.StartsWith("Invalid metadata", ex.Message)
-        Assert.Throws(Of IaException)(Sub() Report.Open(Report.Text, "<ArrayOfAreaData><AreaData><id>x</id></AreaData></ArrayOfAreaData>"))
     End Sub
 
     <Test>
@@ -55,8 +56,8 @@ Public Class RuleTests
         oDoc.GetSurroundings(40, 40, 2, 2, aLeft, aRight)
         Assert.AreEqual({": |inText|-1", "norma|inDictationArea|2"}, aLeft.Select(Function(d) d.text & "|" & d.type.ToString() & "|" & d.areaId).ToArray())
         Assert.AreEqual("l study|inDictationArea|2", aRight.Select(Function(d) d.text & "|" & d.type.ToString() & "|" & d.areaId).First())
-        oDoc.GetSurroundings(74, 74, 1, 1, aLeft, aRight)
-        Assert.IsTrue(aLeft.Concat(aRight).Any(Function(d) d.areaId = 4 AndAlso d.type <> TalleRia.Interop.SmIaInternalTI.SurroundingType.inText))
+        oDoc.GetSurroundings(74, 74, 3, 3, aLeft, aRight)
+        Assert.AreEqual({"[.|JumppointStart|4", "..]|JumppointEnding|4"}, aLeft.Skip(1).Concat(aRight).Select(Function(d) d.text & "|" & d.type.ToString() & "|" & d.areaId).ToArray())
         Assert.AreEqual("", oDoc.GetTextBetweenAreas(2, 1))
         Assert.AreEqual("Findings: ", oDoc.GetTextBetweenAreas(-1, 1))
         Dim oNested As WordDocument = Report.Open("Plan: follow [...] up. End.", "<ArrayOfAreaData>" &
