@@ -219,12 +219,15 @@ Namespace TalleRia.InterActive.Editor.Internal
         Protected Function BuildSurroundingAreaStruct(ByVal startPos As Integer, ByVal endPos As Integer) As SSurroundingData()
             Const MainTextStory As Integer = 1
             Dim oData As New ArrayList
+            Dim oAreas As New List(Of Area)
+            For Each oArea As Area In GetAreas(AreaType.All, False)
+                If oArea.StoryId = MainTextStory Then oAreas.Add(oArea)
+            Next
             Dim iPos As Integer = startPos
             While iPos < endPos
                 Dim oInner As Area = Nothing
                 Dim iCut As Integer = endPos
-                For Each oArea As Area In GetAreas(AreaType.All, False)
-                    If oArea.StoryId <> MainTextStory Then Continue For
+                For Each oArea As Area In oAreas
                     If oArea.StartPosition > iPos Then iCut = Math.Min(iCut, oArea.StartPosition)
                     If oArea.StartPosition <= iPos AndAlso oArea.EndPosition > iPos AndAlso (oInner Is Nothing OrElse oArea.EndPosition - oArea.StartPosition < oInner.EndPosition - oInner.StartPosition) Then oInner = oArea
                 Next
