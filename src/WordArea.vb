@@ -1075,19 +1075,19 @@ Partial Public MustInherit Class WordArea
     End Sub
 
     ''' <summary>
-    ''' Cuts every other bookmark but sIgnoreBookmark that reaches into oRng from one side
-    ''' back to oRng's edge (text inserted at a bookmark's start joins it); one that encloses
-    ''' oRng stays. Then puts the bookmark sBookmarkName, if given, back over text set into it
-    ''' (Word deletes a bookmark whose whole text is replaced) or widens it over text inserted
-    ''' at its edge.
+    ''' Cuts every other bookmark but sIgnoreBookmark that begins strictly inside oRng and ends
+    ''' beyond it, or begins before it and ends strictly inside it, back to oRng's edge; one
+    ''' that encloses oRng, edge on edge included, stays. Then puts the bookmark sBookmarkName,
+    ''' if given, back over text set into it (Word deletes a bookmark whose whole text is
+    ''' replaced) or widens it over text inserted at its edge.
     ''' </summary>
     Protected Sub AdjustBookmarks(ByVal oRng As MsWord.Range, ByVal sBookmarkName As String, ByVal sIgnoreBookmark As String, ByVal bAdjustOthers As Boolean)
         Dim iStart As Integer = oRng.Start, iEnd As Integer = oRng.End
         For Each oBmk As MsWord.Bookmark In Me.IaDoc.WordDoc.Bookmarks
             If oBmk.Name = sBookmarkName OrElse oBmk.Name = sIgnoreBookmark OrElse oBmk.Start >= iEnd OrElse oBmk.End <= iStart Then Continue For
-            If oBmk.Start >= iStart AndAlso oBmk.End > iEnd Then
+            If oBmk.Start > iStart AndAlso oBmk.End > iEnd Then
                 oBmk.Start = iEnd
-            ElseIf oBmk.Start < iStart AndAlso oBmk.End <= iEnd Then
+            ElseIf oBmk.Start < iStart AndAlso oBmk.End < iEnd Then
                 oBmk.End = iStart
             End If
         Next

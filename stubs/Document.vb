@@ -224,6 +224,28 @@ Namespace Microsoft.Office.Interop.Word
             InsertCells(p, MakeCells(text, p))
         End Sub
 
+        ' Replaces [p, q) with text in place: a bookmark that ended with the replaced text ends
+        ' with the new text, one that began where it ends (a collapsed range too) begins right
+        ' after it, one that lies wholly inside goes. Returns the new characters.
+        Friend Function ReplaceText(ByVal p As Integer, ByVal q As Integer, ByVal text As String) As List(Of StoryChar)
+            p = Clamp(p)
+            q = Math.Max(p, Math.Min(Clamp(q), Cells.Count - 1))
+            Dim endingAt As List(Of Anchor) = BookmarkList.Where(Function(b) p < q AndAlso b.Anchor.E = q).Select(Function(b) b.Anchor).ToList()
+            Dim startingAt As List(Of Anchor) = BookmarkList.Where(Function(b) b.Anchor.S = q).Select(Function(b) b.Anchor).ToList()
+            DeleteCells(p, q)
+            Dim added As List(Of StoryChar) = MakeCells(text, p)
+            InsertCells(p, added)
+            Dim e As Integer = p + added.Count
+            For Each a As Anchor In endingAt
+                a.E = e
+            Next
+            For Each a As Anchor In startingAt
+                a.S = e
+                a.E = Math.Max(a.E, e)
+            Next
+            Return added
+        End Function
+
         ' Deletes [p, q); the final paragraph mark stays. A bookmark that lies wholly
         ' inside goes with the text, as in Word.
         Friend Sub DeleteCells(ByVal p As Integer, ByVal q As Integer, Optional ByVal record As Boolean = True)

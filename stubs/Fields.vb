@@ -174,12 +174,7 @@ Namespace Microsoft.Office.Interop.Word
             If Not IO.File.Exists(FileName) Then Throw New System.Runtime.InteropServices.COMException("The file cannot be found: " & FileName)
             Dim r As Range = If(TypeOf Range Is Range, DirectCast(Range, Range), m_range)
             Dim d As Document = r.Doc
-            Dim p As Integer = r.Start
-            d.DeleteCells(p, r.End)
-            Dim added As List(Of StoryChar) = d.MakeCells(Document.PictureChar, p)
-            Dim shape As New InlineShape(d, added(0), FileName)
-            d.InsertCells(p, added)
-            Return shape
+            Return New InlineShape(d, d.ReplaceText(r.Start, r.End, Document.PictureChar)(0), FileName)
         End Function
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator

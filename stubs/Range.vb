@@ -88,8 +88,7 @@ Namespace Microsoft.Office.Interop.Word
             End Get
             Set(ByVal value As String)
                 Dim p As Integer = m_anchor.S
-                Doc.DeleteCells(p, m_anchor.E)
-                Doc.InsertText(p, If(value, ""))
+                Doc.ReplaceText(p, m_anchor.E, If(value, ""))
                 SetRange(p, p + If(value, "").Length)
             End Set
         End Property
@@ -662,8 +661,7 @@ Namespace Microsoft.Office.Interop.Word
             If Not Found Then Return False
             If mode = WdReplace.wdReplaceAll Then
                 For Each m As Integer() In Enumerable.Reverse(matches)
-                    doc.DeleteCells(m(0), m(1))
-                    doc.InsertText(m(0), If(replaceText, ""))
+                    doc.ReplaceText(m(0), m(1), If(replaceText, ""))
                 Next
                 Return True
             End If

@@ -105,6 +105,13 @@ Public Class RuleTests
         Assert.AreEqual({16, 23}, {oRight.StartPosition, oRight.EndPosition})
         oRight.SetText("fine.")
         Assert.AreEqual({15, 16, 1}, {oBitmap.StartPosition, oBitmap.EndPosition, oDoc.WordDoc.Range.InlineShapes.Count})
+        For Each iHybrid As Integer() In {New Integer() {4, 14}, New Integer() {0, 9}}
+            oDoc = Report.Open("Hx: cough now. End.", String.Format("<ArrayOfAreaData>" &
+                "<AreaData><type>HybridArea</type><id>1</id><from>{0}</from><to>{1}</to></AreaData>" &
+                "<AreaData><type>Dictation</type><id>2</id><from>4</from><to>9</to></AreaData></ArrayOfAreaData>", iHybrid(0), iHybrid(1)))
+            CType(oDoc.GetArea(2), WordDictationArea).SetText("fever")
+            Assert.AreEqual({iHybrid(0), iHybrid(1)}, {oDoc.GetArea(1).StartPosition, oDoc.GetArea(1).EndPosition})
+        Next
     End Sub
 
 End Class
