@@ -32,10 +32,10 @@ Module Program
         Console.WriteLine("   GetArea(1): {0}, GetArea(99): {1}", oFirst.Range.Text, If(oDoc.GetArea(99) Is Nothing, "Nothing", "found"))
         Dim oSecond As WordDictationArea = CType(oDoc.GetArea(2), WordDictationArea)
         Dim iCount As Integer = 0
-        For Each oArea As WordArea In oWord.GetAreas(oWord.WordDoc.Range(0, oSecond.StartPosition), AreaType.Dictation, False)
+        For Each oArea As WordArea In oWord.GetAreas(oWord.WordDoc.Range(0, oSecond.StartPosition - 1), AreaType.Dictation, False)
             iCount += 1
         Next
-        Console.WriteLine("   dictation areas in 0-{0}, before area 2: {1}", oSecond.StartPosition, iCount)
+        Console.WriteLine("   dictation areas in 0-{0}, before area 2: {1}", oSecond.StartPosition - 1, iCount)
         Dim iCursor As Integer = (oSecond.StartPosition + oSecond.EndPosition) \ 2
         oWord.WordDoc.ActiveWindow.Selection.SetRange(iCursor, iCursor)
         Dim ePos As CursorPosition

@@ -217,8 +217,9 @@ Namespace Microsoft.Office.Interop.Word
             End Set
         End Property
 
-        ' The bookmarks that overlap the range, an empty one lying in or at its bounds, and
-        ' for a collapsed range those it lies in; ordered by where they start.
+        ' The bookmarks that overlap the range or, for a range that is not collapsed, begin at
+        ' its end, an empty one lying in or at its bounds, and for a collapsed range those it
+        ' lies in; ordered by where they start.
         Public ReadOnly Property Bookmarks As Bookmarks
             Get
                 Dim s As Integer = m_anchor.S, e As Integer = m_anchor.E
@@ -226,7 +227,7 @@ Namespace Microsoft.Office.Interop.Word
                                                                               Dim a As Anchor = b.Anchor
                                                                               If a.S = a.E Then Return s <= a.S AndAlso a.S <= e
                                                                               If s = e Then Return a.S <= s AndAlso s < a.E
-                                                                              Return a.S < e AndAlso a.E > s
+                                                                              Return a.S <= e AndAlso a.E > s
                                                                           End Function).OrderBy(Function(b) b.Anchor.S).ThenBy(Function(b) b.Anchor.E).ToList()
                 Return New Bookmarks(Doc, touched)
             End Get

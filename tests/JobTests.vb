@@ -26,6 +26,12 @@ Public Class JobTests
         Assert.AreEqual(CursorPosition.OnStart, oDoc.GetRelativeCursorPos(2))
         Report.Selection(oDoc).SetRange(48, 48)
         Assert.AreEqual(CursorPosition.OnEnd, oDoc.GetRelativeCursorPos(2))
+        oDoc = Report.Open("Hx: cough now. End.", "<ArrayOfAreaData>" &
+            "<AreaData><type>HybridArea</type><id>1</id><from>0</from><to>14</to></AreaData>" &
+            "<AreaData><type>Dictation</type><id>2</id><from>4</from><to>9</to></AreaData></ArrayOfAreaData>")
+        Report.Selection(oDoc).SetRange(4, 4)
+        Assert.AreEqual(2, oDoc.GetCurrentArea(ePos).Id)
+        Assert.AreEqual(CursorPosition.OnStart, ePos)
     End Sub
 
     <Test>
