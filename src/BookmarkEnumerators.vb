@@ -289,7 +289,8 @@ Public Class WordAreaEnumerator
   End Sub
 
   Private Function NextRange() As Boolean
-    Return m_oFilterRangeEnum.MoveNext()
+    m_bOnRange = m_oFilterRangeEnum.MoveNext()
+    Return m_bOnRange
   End Function
 
   ''' <summary>
@@ -330,8 +331,12 @@ Public Class WordAreaEnumerator
     Return True
   End Function
 
+  ''' <summary>
+  ''' Nothing while the range enumerator sits before the first range or past the last one.
+  ''' </summary>
   Private ReadOnly Property CurrentRange() As Microsoft.Office.Interop.Word.Range
     Get
+      If Not m_bOnRange Then Return Nothing
       Return CType(m_oFilterRangeEnum.Current, Microsoft.Office.Interop.Word.Range)
     End Get
   End Property
@@ -481,6 +486,7 @@ Public Class WordAreaEnumerator
   Public Sub Reset() Implements System.Collections.IEnumerator.Reset
     SmIaWordDocumentLog.MethodTrace("AreaEnumerator", "Reset", "xxx")
     m_oFilterRangeEnum = m_oFilterRanges.GetEnumerator()
+    m_bOnRange = False
     m_oBookmarkEnum = Nothing
     m_oCurArea = Nothing
   End Sub
@@ -502,6 +508,8 @@ Public Class WordAreaEnumerator
 
   ' Stores Ranges selected based on m_oFilterOptions which are enumerated by m_oBookmarkEnum
   Private m_oFilterRangeEnum As IEnumerator
+  ' True while m_oFilterRangeEnum sits on a range, as its last MoveNext returned.
+  Private m_bOnRange As Boolean
   ''' <summary>
   ''' Filled by Initialize and walked by m_oFilterRangeEnum.
   ''' </summary>

@@ -412,7 +412,7 @@ Partial Public MustInherit Class WordArea
         End If
         sCurText = rangeOfArea.Text
         ' DTS PR 13509
-        Me.IaDoc.WordDoc.Application.CleanString(sCurText)
+        sCurText = Me.IaDoc.WordDoc.Application.CleanString(sCurText)
         Return sCurText
 
     End Function

@@ -114,7 +114,7 @@ End Class
     '''<summary>
     '''This function does the comparison. If start and end are equal,
     '''the bookmark names are compared. Otherwise a zero length bookmark
-    '''comes first, and else the bookmark with the higher end is earlier.
+    '''comes before one that is not, and else the bookmark with the higher end is earlier.
     '''</summary>
     '''****************************************************************************
     Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements System.Collections.IComparer.Compare
@@ -125,10 +125,11 @@ End Class
         If bm1.Start = bm2.Start AndAlso bm1.End = bm2.End Then
             'the Use of CompareTo will do a case-sensitive comparison
             ret = bm1.Name.CompareTo(bm2.Name)
-        ElseIf bm1.Start = bm1.End Then
-            ' A zero-length x sorts first whenever the spans differ.
+        ElseIf bm1.Start = bm1.End AndAlso bm2.Start <> bm2.End Then
+            ' A zero-length x sorts before a y that is not zero-length; two zero-length
+            ' bookmarks fall through to the end comparison below.
             ret = -1
-        ElseIf bm2.Start = bm2.End Then
+        ElseIf bm2.Start = bm2.End AndAlso bm1.Start <> bm1.End Then
             ret = 1
         Else
             ' Otherwise the later end sorts first and starts are ignored: x at 10-50 against y

@@ -328,7 +328,7 @@ Partial Public Class WordAutotextArea
         ' excluded.
         If iAreaStart < docRange.End Then
             m_oColControlledRanges.Add( _
-            New ControlledRange(IaDoc.GetRange(iAreaStart, docRange.End).Duplicate()))
+            New ControlledRange(IaDoc.GetRange(docRange.StoryType, iAreaStart, docRange.End).Duplicate()))
         End If
     End Sub
 

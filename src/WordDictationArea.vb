@@ -543,6 +543,7 @@ Public Class WordDictationArea
             If (oSARange.End > oRg.Start And oSARange.Start <= oRg.Start) Then
                 RestoreArea(IaDoc.GetRange(oSARange.End, oRg.[End]))
                 m_oSplitAreaRanges.Remove(1)
+                oRg = Range
             End If
         End If
 

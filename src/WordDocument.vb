@@ -298,7 +298,7 @@ Partial Public Class WordDocument
             SmIaWordDocumentLog.Trace("WordDocument", "CreateFactory", ex.ToString, SmIaErrorLevel.Error)
             Throw
         Finally
-            oLog.Dispose()
+            If oLog IsNot Nothing Then oLog.Dispose()
         End Try
     End Function
 
@@ -406,8 +406,8 @@ Partial Public Class WordDocument
                 Dim hk As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\\Microsoft\\Office\\Word\\Addins\" & "\" & manifestName)
                 If Not hk Is Nothing Then
                     Microsoft.Win32.Registry.CurrentUser.DeleteSubKey("SOFTWARE\\Microsoft\\Office\\Word\\Addins\" & "\" & manifestName)
+                    hk.Close()
                 End If
-                hk.Close()
             End If
 
         Catch ex As Exception
@@ -484,6 +484,7 @@ Partial Public Class WordDocument
     Public Overrides Sub Dispose()
         Dim oLog As New SmIaWordDocumentLog("WordDocument", "Dispose")
         Try
+            RemoveHandler System.AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolveEventHandler
             If (mWordDoc IsNot Nothing) Then
 
                 Do While System.Runtime.InteropServices.Marshal.IsComObject(mWordDoc) AndAlso (System.Runtime.InteropServices.Marshal.ReleaseComObject(mWordDoc) <> 0)
@@ -516,6 +517,7 @@ Partial Public Class WordDocument
         Try
             Dim k As Microsoft.Win32.RegistryKey = rKey.OpenSubKey("Software\\TalleRia Integration\\InterActive\\SmIaWordDocument")
             m_bCallInsertParagraph = CType(k.GetValue("CallInsertParagraph"), Boolean)
+            k.Close()
         Catch ex As Exception
             SmIaWordDocumentLog.MethodTrace("WordDocument", "GetInsertParagraphBehavior", "Exception: " & ex.Message)
         End Try
@@ -624,10 +626,9 @@ Partial Public Class WordDocument
                         areaCollection.Add(newArea)
 
 
-                        ' Tracks one above an id only when that id exceeds the current value.
-                        ' Starting at 3, ids 5 then 7 give 6 and then 8. Ids 5 then 6 give 6
-                        ' and then stay at 6, because 6 > 6 is false.
-                        If newArea.Id > iHighestAreaID Then
+                        ' Tracks one above the highest id. Starting at 3, ids 5 then 7 give 6
+                        ' and then 8; ids 5 then 6 give 6 and then 7.
+                        If newArea.Id >= iHighestAreaID Then
                             iHighestAreaID = newArea.Id + 1
                         End If
                     End If
@@ -1191,7 +1192,7 @@ Partial Public Class WordDocument
                 bmkInfo.End = wordBookmark.End - startPos
                 bmkInfo.Name = wordBookmark.Name
 
-                If ((bmkInfo.Start >= 0) AndAlso (bmkInfo.End <= oRange.End)) Then
+                If ((bmkInfo.Start >= 0) AndAlso (bmkInfo.End <= oRange.End - startPos)) Then
                     returnValue.MetaData(i) = bmkInfo
                 End If
 
@@ -2392,8 +2393,9 @@ Partial Public Class WordDocument
     End Function
 
     ''' <summary>
-    ''' Saves the document under fileName. The save format comes from WordDocumentSaveFormat:
-    ''' swdNORMAL selects wdFormatDocument, and anything else selects wdFormatDocumentDefault.
+    ''' Saves the document under fileName. A .dot or .dotx name selects wdFormatTemplate; else the
+    ''' save format comes from WordDocumentSaveFormat: swdNORMAL selects wdFormatDocument, and
+    ''' anything else selects wdFormatDocumentDefault.
     ''' If SaveAs fails with the COM code handled below, a plain Save is made instead. The
     ''' out-of-memory code becomes SmIaWordException, and other errors are logged and rethrown.
     ''' </summary>
@@ -2407,8 +2409,7 @@ Partial Public Class WordDocument
                 wdsaveFormat = Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatTemplate
             ElseIf f.Extension = ".dotx" Then
                 wdsaveFormat = Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatTemplate
-            End If
-            If Me.WordDocumentSaveFormat = Editor.TextInterface.WordSaveFormat.swdNORMAL Then
+            ElseIf Me.WordDocumentSaveFormat = Editor.TextInterface.WordSaveFormat.swdNORMAL Then
                 wdsaveFormat = Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatDocument
             Else
                 wdsaveFormat = Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatDocumentDefault

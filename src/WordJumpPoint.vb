@@ -97,7 +97,7 @@ Public Class WordJumpPoint
             Next
 
             For Each afterParenth As Integer In oHT.Keys
-                AddCharacterVariable(Chr(afterParenth), CType(oRng.Parent, WordInterop.Document))
+                AddCharacterVariable(ChrW(afterParenth), CType(oRng.Parent, WordInterop.Document))
             Next
 
         Catch ex As Exception
@@ -440,7 +440,7 @@ Public Class WordJumpPoint
     ''' "IA_DV_93"; IsJPField relies on these two names to tell brackets from body.
     ''' </summary>
     Private Shared Function GetCharacterVariableName(ByVal chr As Char) As String
-        Return c_sDocVariablePrefix & Asc(chr).ToString
+        Return c_sDocVariablePrefix & AscW(chr).ToString
     End Function
 
     Private Sub AddCharacterVariable(ByVal chr As String)

@@ -99,9 +99,13 @@ Namespace Microsoft.Office.Interop.Word
 
         Public Property FullName As String = ""
 
+        ' The format that the last SaveAs asked for.
+        Public ReadOnly Property SaveFormat As Integer
+
         ' The stand-in writes its own RTF whatever the format asked for.
         Public Sub SaveAs(Optional ByVal FileName As Object = Nothing, Optional ByVal FileFormat As Object = Nothing)
             If FileName IsNot Nothing Then FullName = CStr(FileName)
+            If FileFormat IsNot Nothing Then _SaveFormat = CInt(FileFormat)
             Save()
         End Sub
 

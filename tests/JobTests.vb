@@ -80,6 +80,8 @@ Public Class JobTests
         Assert.AreEqual(oJump.EndPosition - 1, Report.Selection(oDoc).Start)
         Dim oInserted As WordJumpPoint = CType(oDoc.InsertAreaAt(AreaType.JumpPoint, 40, Nothing, Nothing), WordJumpPoint)
         Assert.AreEqual("[...]", oInserted.Range.Text)
+        oInserted(SmIaTextDocumentBase.JumpPointTextAttribute) = "≤?"
+        Assert.AreEqual("[≤?]", oInserted.Range.Text)
         oInserted.CleanupJPFields(False)
         Assert.AreEqual(Report.Text.Replace("[...]", "[call]") & vbCr, oDoc.WordDoc.Range.Text)
     End Sub
@@ -184,7 +186,9 @@ Public Class JobTests
         Dim oReopened As WordDocument = CType(WordDocument.CreateDocument(Report.App.Documents.Open(sFile), "", Nothing), WordDocument)
         Assert.AreEqual("normal study.", oReopened.GetArea(2).Range.Text)
         Assert.AreEqual("Dr. Lee", oReopened.GetArea(2)("Author"))
-        Assert.AreEqual(4, oReopened.LastAreaId)
+        Assert.AreEqual(5, oReopened.LastAreaId)
+        oDoc.Save(IO.Path.ChangeExtension(sFile, ".dot"), Nothing)
+        Assert.AreEqual(CInt(Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatTemplate), oDoc.WordDoc.SaveFormat)
     End Sub
 
     <Test>

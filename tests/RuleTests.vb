@@ -10,6 +10,13 @@ Public Class RuleTests
         Assert.AreEqual("1:10-22 2:35-48 4:72-77", Report.Areas(oFilter.GetAreas(AreaType.Dictation Or AreaType.JumpPoint, True)))
         Assert.AreEqual("2:35-48 3:55-65", Report.Areas(oDoc.GetAreas(oDoc.WordDoc.Range(40, 60), AreaType.All, False)))
         Assert.AreEqual("", Report.Areas(oDoc.GetAreas(oDoc.WordDoc.Range(23, 34), AreaType.All, False)))
+        Dim oEnum As IEnumerator = oDoc.GetAreas(oDoc.WordDoc.Range(0, 30), AreaType.All, False).GetEnumerator()
+        While oEnum.MoveNext() : End While
+        Assert.IsFalse(oEnum.MoveNext())
+        Dim oComparer As New SortingBookmarkComparer()
+        Dim oAt3 As Microsoft.Office.Interop.Word.Bookmark = oDoc.WordDoc.Bookmarks.Add("B", oDoc.WordDoc.Range(3, 3))
+        Dim oAt7 As Microsoft.Office.Interop.Word.Bookmark = oDoc.WordDoc.Bookmarks.Add("A", oDoc.WordDoc.Range(7, 7))
+        Assert.AreEqual(-oComparer.Compare(oAt3, oAt7), oComparer.Compare(oAt7, oAt3))
         oDoc = Report.Open(Report.Text, "<ArrayOfAreaData>" &
             "<AreaData><type>Dictation</type><id>1</id><from>10</from><to>48</to></AreaData>" &
             "<AreaData><type>Dictation</type><id>2</id><from>35</from><to>45</to></AreaData>" &
@@ -44,6 +51,10 @@ Public Class RuleTests
         Assert.AreEqual(AreaType.SpeechRelatedAutotext, oDoc.GetArea(7).Type)
         Assert.AreEqual(AreaType.HybridArea, oDoc.GetArea(3).Type)
         Assert.AreEqual(9, oDoc.InsertAreaAt(AreaType.JumpPoint, 70, Nothing, Nothing).Id)
+        oDoc = Report.Open()
+        oDoc.LastAreaId = 1
+        oDoc = CType(WordDocument.CreateDocument(oDoc.WordDoc, "", Nothing), WordDocument)
+        Assert.AreEqual(5, oDoc.InsertAreaAt(AreaType.JumpPoint, 70, Nothing, Nothing).Id)
         Assert.AreEqual("", Report.Areas(Report.Open(Report.Text, "").AllAreas(True)))
         Dim ex As IaException = Assert.Throws(Of IaException)(Sub() Report.Open(Report.Text, "<ArrayOfAreaData><AreaData>"))
         StringAssert.StartsWith("Invalid metadata", ex.Message)
@@ -82,6 +93,16 @@ Public Class RuleTests
         Assert.AreEqual(2, oSplit.NewAreaIds.Length)
         oDoc.GetArea(3).Delete(False)
         Assert.IsTrue(oDoc.WordDoc.Range.Text.Contains("follow up."))
+        oDoc = Report.Open("Findings: lungs\u160?clear.", "<ArrayOfAreaData>" &
+            "<AreaData><type>Dictation</type><id>1</id><from>10</from><to>22</to></AreaData></ArrayOfAreaData>")
+        oDoc.SplitArea(oDoc.WordDoc.Range(15, 18), oDeletion)
+        Assert.AreEqual(" cl", oDeletion.AreaDeletionInfos(0).Text)
+        oDoc = Report.Open("abcdefghijklmnopqrstuvwxyz", "<ArrayOfAreaData>" &
+            "<AreaData><type>Dictation</type><id>1</id><from>10</from><to>20</to></AreaData>" &
+            "<AreaData><type>Autotext</type><id>2</id><from>5</from><to>12</to></AreaData>" &
+            "<AreaData><type>Autotext</type><id>3</id><from>18</from><to>25</to></AreaData></ArrayOfAreaData>")
+        oSplit = oDoc.SplitArea(15, Nothing)
+        Assert.AreEqual({12, 15}, {oDoc.GetArea(1).StartPosition, oDoc.GetArea(1).EndPosition})
     End Sub
 
     <Test>
