@@ -478,8 +478,8 @@ Partial Public Class WordDocument
     ''' <summary>
     ''' Removes the AssemblyResolve handler that New added and releases the Word document
     ''' wrapper completely. ReleaseComObject returns the remaining count, and the loop repeats
-    ''' until that count is 0; the field is then cleared and a full collection is forced. Any other managed reference to the same wrapper is unusable
-    ''' afterwards.
+    ''' until that count is 0; the field is then cleared and a full collection is forced. Any
+    ''' other managed reference to the same wrapper is unusable afterwards.
     ''' </summary>
     Public Overrides Sub Dispose()
         Dim oLog As New SmIaWordDocumentLog("WordDocument", "Dispose")

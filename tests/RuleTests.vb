@@ -101,7 +101,7 @@ Public Class RuleTests
             "<AreaData><type>Dictation</type><id>1</id><from>10</from><to>20</to></AreaData>" &
             "<AreaData><type>Autotext</type><id>2</id><from>5</from><to>12</to></AreaData>" &
             "<AreaData><type>Autotext</type><id>3</id><from>18</from><to>25</to></AreaData></ArrayOfAreaData>")
-        oSplit = oDoc.SplitArea(15, Nothing)
+        oDoc.SplitArea(15, Nothing)
         Assert.AreEqual({12, 15}, {oDoc.GetArea(1).StartPosition, oDoc.GetArea(1).EndPosition})
     End Sub
 
