@@ -26,7 +26,7 @@ Partial Public Class WordAutotextArea
     ''' Backing field for SpeechRelated, which decides whether Type reports
     ''' SpeechRelatedAutotext or Autotext.
     ''' </summary>
-    Private m_speechRelated As [Boolean]
+    Private m_speechRelated As Boolean
 
 #End Region
 
@@ -35,7 +35,7 @@ Partial Public Class WordAutotextArea
     ''' </summary>
     ''' <param name="fileName">The name and path of the RTF file to insert.</param>
     ''' <param name="metaData">Currently unused parameter</param>
-    Public Sub SetAutotext(ByVal fileName As String, ByVal metaData As Object, ByVal AutotextName As String, ByVal leadingBlank As [Boolean], ByVal trailingBlank As [Boolean]) Implements TalleRia.InterActive.Editor.TextInterface.IAutotextArea.SetAutotext
+    Public Sub SetAutotext(ByVal fileName As String, ByVal metaData As Object, ByVal AutotextName As String, ByVal leadingBlank As Boolean, ByVal trailingBlank As Boolean) Implements TalleRia.InterActive.Editor.TextInterface.IAutotextArea.SetAutotext
         SmIaWordDocumentLog.MethodTrace("WordAutoTextArea", "SetAutoText", _
             New Object() {"fileName: " & fileName & ", AutoTextName: " & AutotextName _
             & ", leadingBlank: " & leadingBlank _
@@ -60,7 +60,7 @@ Partial Public Class WordAutotextArea
     ''' Inserts text from a string(byte array) into the area.
     ''' </summary>
     ''' <param name="documentData">The string(byte array) to insert.</param>
-    Public Sub SetAutotextFromMemory(ByVal documentData As Byte(), ByVal metaData As Byte(), ByVal leadingBlank As [Boolean], ByVal trailingBlank As [Boolean]) Implements TalleRia.InterActive.Editor.TextInterface.IAutotextArea.SetAutotextFromMemory
+    Public Sub SetAutotextFromMemory(ByVal documentData As Byte(), ByVal metaData As Byte(), ByVal leadingBlank As Boolean, ByVal trailingBlank As Boolean) Implements TalleRia.InterActive.Editor.TextInterface.IAutotextArea.SetAutotextFromMemory
         ' Null data returns without inserting; an empty array is still passed on to
         ' deserialisation.
         If documentData Is Nothing Then
@@ -75,7 +75,7 @@ Partial Public Class WordAutotextArea
     ''' Inserts text from a string into the area.
     ''' </summary>
     ''' <param name="text">The string to insert.</param>
-    Public Sub SetAutotextFromString(ByVal text As String, ByVal leadingBlank As [Boolean], ByVal trailingBlank As [Boolean]) Implements TalleRia.InterActive.Editor.TextInterface.IAutotextArea.SetAutotextFromString
+    Public Sub SetAutotextFromString(ByVal text As String, ByVal leadingBlank As Boolean, ByVal trailingBlank As Boolean) Implements TalleRia.InterActive.Editor.TextInterface.IAutotextArea.SetAutotextFromString
         ' A null or empty string inserts nothing.
         If text = vbNullString Or text = "" Then
             Exit Sub
@@ -85,7 +85,7 @@ Partial Public Class WordAutotextArea
 
 
     ' Insert Text from a file (rft, docx)
-    Private Sub InsertTextFromFile(ByVal oRng As Microsoft.Office.Interop.Word.Range, ByVal args As Object, ByRef bDeleteDummyParagraph As [Boolean])
+    Private Sub InsertTextFromFile(ByVal oRng As Microsoft.Office.Interop.Word.Range, ByVal args As Object, ByRef bDeleteDummyParagraph As Boolean)
         ' With an empty AutotextName the whole file is inserted and bDeleteDummyParagraph
         ' becomes True. With a name, only the range of that name inside the file is inserted,
         ' and the flag becomes False.
@@ -115,7 +115,7 @@ Partial Public Class WordAutotextArea
 
 
     ' Insert text from string (rft, docx)
-    Private Sub InsertTextFromString(ByVal oRng As Microsoft.Office.Interop.Word.Range, ByVal args As Object, ByRef bDeleteDummyParagraph As [Boolean])
+    Private Sub InsertTextFromString(ByVal oRng As Microsoft.Office.Interop.Word.Range, ByVal args As Object, ByRef bDeleteDummyParagraph As Boolean)
         ' Assigning Text replaces whatever the range held with the plain string, so no
         ' formatting is carried over.
         oRng.Text = CStr(args)
@@ -127,7 +127,7 @@ Partial Public Class WordAutotextArea
 
 
     ' Insert text from memory (vwd)
-    Private Sub InsertTextFromMemory(ByVal oRng As Microsoft.Office.Interop.Word.Range, ByVal args As Object, ByRef bDeleteDummyParagraph As [Boolean])
+    Private Sub InsertTextFromMemory(ByVal oRng As Microsoft.Office.Interop.Word.Range, ByVal args As Object, ByRef bDeleteDummyParagraph As Boolean)
         ' The bytes are deserialised into a document representation, and its elements are then
         ' searched by story type.
         Dim vwd As DocumentMemoryRepresentation = IaDoc.DeserializeDocumentData(CType(args, Byte()))
@@ -192,8 +192,8 @@ Partial Public Class WordAutotextArea
         End If
     End Sub
 
-    Public Property SpeechRelated() As [Boolean] Implements IInternalAutotextArea.SpeechRelated
-        Set(ByVal value As [Boolean])
+    Public Property SpeechRelated() As Boolean Implements IInternalAutotextArea.SpeechRelated
+        Set(ByVal value As Boolean)
             m_speechRelated = value
         End Set
         Get
@@ -241,8 +241,8 @@ Partial Public Class WordAutotextArea
     ''' Writing True applies the guard's AutotextHighlightColor to each stored piece, and
     ''' writing False applies wdAuto. Nothing happens before StoreText has run.
     ''' </summary>
-    Private WriteOnly Property Highlight() As [Boolean]
-        Set(ByVal value As [Boolean])
+    Private WriteOnly Property Highlight() As Boolean
+        Set(ByVal value As Boolean)
             If m_oColControlledRanges IsNot Nothing Then
                 Dim colorIndex As Microsoft.Office.Interop.Word.WdColorIndex = Microsoft.Office.Interop.Word.WdColorIndex.wdAuto
                 If value Then
@@ -370,7 +370,7 @@ Partial Public Class WordAutotextArea
     ''' True as soon as one stored piece's current text differs from its stored text; False when
     ''' nothing has been stored yet.
     ''' </summary>
-    Private ReadOnly Property HasChanged() As [Boolean]
+    Private ReadOnly Property HasChanged() As Boolean
         Get
             If m_oColControlledRanges Is Nothing Then
                 Return False
@@ -405,7 +405,7 @@ Partial Public Class WordAutotextArea
             m_sText = oRng.Text
         End Sub
 
-        Public ReadOnly Property HasChanged() As [Boolean]
+        Public ReadOnly Property HasChanged() As Boolean
             Get
                 ' This is an exact string comparison, so any change, even whitespace, counts.
                 Return Not m_sText.Equals(m_oRng.Text)
@@ -423,11 +423,11 @@ Partial Public Class WordAutotextArea
         ''' 200 becomes 100–200; a range already inside is unchanged.
         ''' </summary>
         Public Sub AdjustRange(ByVal iMinRangeStart As Integer, ByVal iMaxRangeEnd As Integer)
-            If m_oRng.[Start] < iMinRangeStart Then
-                m_oRng.[Start] = iMinRangeStart
+            If m_oRng.Start < iMinRangeStart Then
+                m_oRng.Start = iMinRangeStart
             End If
-            If m_oRng.[End] > iMaxRangeEnd Then
-                m_oRng.[End] = iMaxRangeEnd
+            If m_oRng.End > iMaxRangeEnd Then
+                m_oRng.End = iMaxRangeEnd
             End If
         End Sub
 
@@ -440,7 +440,7 @@ Partial Public Class WordAutotextArea
     ''' Signature shared by the three insertion routines: each fills the given range from args
     ''' and reports through bDeleteDummyParagraph whether a dummy paragraph should be removed.
     ''' </summary>
-    Public Delegate Sub InsertTextForMacro(ByVal oRng As Microsoft.Office.Interop.Word.Range, ByVal args As Object, ByRef bDeleteDummyParagraph As [Boolean])
+    Public Delegate Sub InsertTextForMacro(ByVal oRng As Microsoft.Office.Interop.Word.Range, ByVal args As Object, ByRef bDeleteDummyParagraph As Boolean)
 
     ''' <summary>
     ''' Carries both file-insertion arguments through the single Object parameter of the
@@ -456,13 +456,13 @@ Partial Public Class WordAutotextArea
     ''' final paragraph when asked, marks the area over the new content with the blanks asked
     ''' for outside it, gives the areas brought in new ids and highlights the autotext.
     ''' </summary>
-    Private Sub InternalSetAutotext(ByVal insertText As InsertTextForMacro, ByVal args As Object, ByVal leadingBlank As [Boolean], ByVal trailingBlank As [Boolean])
+    Private Sub InternalSetAutotext(ByVal insertText As InsertTextForMacro, ByVal args As Object, ByVal leadingBlank As Boolean, ByVal trailingBlank As Boolean)
         Try
             IaDoc.BeginChanging()
             Highlight = False
             Dim oRng As Microsoft.Office.Interop.Word.Range = Me.Range
             oRng.Text = ""
-            Dim bDeleteDummyParagraph As [Boolean]
+            Dim bDeleteDummyParagraph As Boolean
             insertText(oRng, args, bDeleteDummyParagraph)
             If bDeleteDummyParagraph AndAlso oRng.End > oRng.Start AndAlso IaDoc.GetRange(oRng.End - 1, oRng.End).Text = vbCr Then
                 IaDoc.GetRange(oRng.End - 1, oRng.End).Delete()

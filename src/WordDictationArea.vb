@@ -21,7 +21,7 @@ Public Class WordDictationArea
     Implements IDictationArea
 
 
-    Public Overrides ReadOnly Property [Type]() As AreaType
+    Public Overrides ReadOnly Property Type() As AreaType
         Get
             Return AreaType.DictationArea
         End Get
@@ -138,7 +138,7 @@ Public Class WordDictationArea
             Dim da As Range = Range
             ' This is measured in Word positions, so fields, pictures and table markers inside
             ' the area add to the length, unlike the text positions that DoSplit uses.
-            Return da.End - da.[Start]
+            Return da.End - da.Start
         End Get
     End Property
 
@@ -179,7 +179,7 @@ Public Class WordDictationArea
             Try
                 ' fromPos and toPos are offsets from the area start, so an area at 200 with 3
                 ' and 7 selects 203..207; neither offset is checked against the area end.
-                IaDoc.WordDoc.ActiveWindow.Selection.SetRange(Range.[Start] + fromPos, Range.[Start] + toPos)
+                IaDoc.WordDoc.ActiveWindow.Selection.SetRange(Range.Start + fromPos, Range.Start + toPos)
                 IaDoc.WordDoc.ActiveWindow.ScrollIntoView(IaDoc.WordDoc.ActiveWindow.Selection.Range)
             Catch ex As Exception
                 Log(SmIaErrorLevel.Exception, "Exception in SelectFromTo: " + ex.ToString())
@@ -343,7 +343,7 @@ Public Class WordDictationArea
                 If (oDelRange.Start <> oDelRange.End) Then
                     oDelRange.Delete()
                 End If
-                AddSplitArea(oWrdAreaBorders, oDelRange.Start, oDelRange.[End])
+                AddSplitArea(oWrdAreaBorders, oDelRange.Start, oDelRange.End)
             End If
             oDelRange = Nothing
         End If
@@ -351,7 +351,7 @@ Public Class WordDictationArea
         ' find all areas
         Dim oAreas As WordAreaCollection = IaDoc.GetAreas(Range, CType(&H7FFFFFFF, AreaType), True)
         For Each oArea As WordArea In oAreas
-            AddSplitArea(oWrdAreaBorders, oArea.Range.Start, oArea.Range.[End])
+            AddSplitArea(oWrdAreaBorders, oArea.Range.Start, oArea.Range.End)
         Next oArea
 
         ' find all commands
@@ -361,7 +361,7 @@ Public Class WordDictationArea
 
         ' all objects (pictures and everything)
         For Each oWrdIS As InlineShape In oAreaRange.InlineShapes
-            AddSplitArea(oWrdAreaBorders, oWrdIS.Range.Start, oWrdIS.Range.[End])
+            AddSplitArea(oWrdAreaBorders, oWrdIS.Range.Start, oWrdIS.Range.End)
         Next oWrdIS
 
         ' next all tables and their cells
@@ -373,10 +373,10 @@ Public Class WordDictationArea
                 For Each oWrdCell As Cell In oAreaRange.Cells
                     ' A two-position span around each cell's end is marked, so text inside a
                     ' cell stays in one segment.
-                    AddSplitArea(oWrdAreaBorders, oWrdCell.Range.[End] - 1, oWrdCell.Range.[End] + 1)
+                    AddSplitArea(oWrdAreaBorders, oWrdCell.Range.End - 1, oWrdCell.Range.End + 1)
                 Next oWrdCell
             Else
-                AddSplitArea(oWrdAreaBorders, oWrdTbl.Range.Start, oWrdTbl.Range.[End])
+                AddSplitArea(oWrdAreaBorders, oWrdTbl.Range.Start, oWrdTbl.Range.End)
             End If
         Next oWrdTbl
 
@@ -395,7 +395,7 @@ Public Class WordDictationArea
         ' dropped, as are ranges covering all of it. Partial overlaps at the edges are kept
         ' for AdjustAreaBorders.
         Dim iStartRange As Integer = Range.Start
-        Dim iEndRange As Integer = Range.[End]
+        Dim iEndRange As Integer = Range.End
 
         ' check if new area has to be split...
         If iRangeEnd <= iStartRange Or iRangeStart >= iEndRange Then Exit Sub
@@ -456,7 +456,7 @@ Public Class WordDictationArea
             oList.Add(Seg)
 
             ' restart area segment at end of current split area
-            iOld = rng.[End]
+            iOld = rng.End
         Next rng
 
         ' add segment from last offset to end of area
@@ -464,8 +464,8 @@ Public Class WordDictationArea
         Seg.m_iTextStartCharPos = iCharPos
         ' The trailing segment is always added, so the result holds at least one segment even
         ' when there are no split ranges.
-        Seg.m_oRNG = IaDoc.GetRange(iOld, oArea.[End])
-        iCharPos = iCharPos + (oArea.[End] - iOld)
+        Seg.m_oRNG = IaDoc.GetRange(iOld, oArea.End)
+        iCharPos = iCharPos + (oArea.End - iOld)
         Seg.m_iTextEndCharPos = iCharPos
         oList.Add(Seg)
 
@@ -492,7 +492,7 @@ Public Class WordDictationArea
                 ' segment; for example, 45 in segment 140..200 with text 30..90 gives 155. If
                 ' bPreferNext is set but only one segment matches, as at text 0 or the final
                 ' end, that match is returned after the loop.
-                iWordPos = druSeg.m_oRNG.[Start] + iTextPos - druSeg.m_iTextStartCharPos
+                iWordPos = druSeg.m_oRNG.Start + iTextPos - druSeg.m_iTextStartCharPos
                 ' return first match
                 If Not bPreferNext Then
                     Return iWordPos
@@ -514,7 +514,7 @@ Public Class WordDictationArea
 #Region "Helper functions"
     Private Function GetRange(Optional ByVal lStartOffset As Integer = -1, Optional ByVal lEndOffset As Integer = -1) As Range
         Dim rg As Range = Range
-        Dim lStart As Integer = rg.[Start]
+        Dim lStart As Integer = rg.Start
 
         If lStartOffset <> -1 Then
             rg.MoveStart(WdUnits.wdCharacter, WordHelper.ToObj(lStartOffset))
@@ -522,7 +522,7 @@ Public Class WordDictationArea
         If lEndOffset <> -1 Then
             ' End is computed from the original start rather than the moved start, so both
             ' offsets count from the area start, and -1 leaves that border unchanged.
-            rg.[End] = lStart + lEndOffset
+            rg.End = lStart + lEndOffset
         End If
 
         Return rg
@@ -541,7 +541,7 @@ Public Class WordDictationArea
             ' For example, area 100..200 with a field at 90..110 becomes 110..200, and the
             ' field is removed from the list.
             If (oSARange.End > oRg.Start And oSARange.Start <= oRg.Start) Then
-                RestoreArea(IaDoc.GetRange(oSARange.End, oRg.[End]))
+                RestoreArea(IaDoc.GetRange(oSARange.End, oRg.End))
                 m_oSplitAreaRanges.Remove(1)
                 oRg = Range
             End If
@@ -552,8 +552,8 @@ Public Class WordDictationArea
             Dim oSARange As Range = DirectCast(m_oSplitAreaRanges(m_oSplitAreaRanges.Count), Range)
             ' A split range that straddles the area end likewise moves the end to that range's
             ' start.
-            If (oSARange.[Start] < oRg.[End] And oSARange.[End] >= oRg.[End]) Then
-                RestoreArea(IaDoc.GetRange(oRg.[Start], oSARange.[Start]))
+            If (oSARange.Start < oRg.End And oSARange.End >= oRg.End) Then
+                RestoreArea(IaDoc.GetRange(oRg.Start, oSARange.Start))
                 m_oSplitAreaRanges.Remove(m_oSplitAreaRanges.Count)
             End If
         End If

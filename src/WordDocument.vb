@@ -1823,9 +1823,9 @@ Partial Public Class WordDocument
             Dim surrData As New ArrayList
 
             Dim start As Integer = oRng.Start
-            Dim [end] As Integer = oRng.End
+            Dim rangeEnd As Integer = oRng.End
 
-            Dim rngText As String = Me.GetRawText(start, [end])
+            Dim rngText As String = Me.GetRawText(start, rangeEnd)
             Dim lengthText As Integer
             If rngText Is Nothing Then
                 lengthText = 0
@@ -1837,12 +1837,12 @@ Partial Public Class WordDocument
             ' When the raw text is exactly as long as the range (range 100–130 with 30
             ' characters), positions map one-to-one onto the string and segments are cut with
             ' Substring; otherwise each segment is read separately with GetRawText.
-            If [end] = start + lengthText Then
+            If rangeEnd = start + lengthText Then
                 bStrictlySplitPRangeAtEnd = True
             End If
 
             Dim i As Integer = start
-            If i >= [end] Then
+            If i >= rangeEnd Then
                 Return Nothing
             End If
 
@@ -1850,7 +1850,7 @@ Partial Public Class WordDocument
             ' InternalGetAreaStartingAt search below.
             Me.GetAreasFromRange(oRng)
 
-            While i < [end]
+            While i < rangeEnd
                 Dim position As CursorPosition = CursorPosition.Both
                 curArea = Me.InternalGetAreaAt(i, position)
 
@@ -1926,58 +1926,58 @@ Partial Public Class WordDocument
                     If (oSiblingArea IsNot Nothing) AndAlso (oSiblingArea.StartPosition <= curArea.EndPosition) Then
 
                         'end position until first sibling
-                        Dim [sub] As Integer = Math.Min([end], oSiblingArea.StartPosition)
+                        Dim segmentEnd As Integer = Math.Min(rangeEnd, oSiblingArea.StartPosition)
 
                         Dim lText As String
                         If bStrictlySplitPRangeAtEnd Then
-                            lText = rngText.Substring(i - start, [sub] - i)
+                            lText = rngText.Substring(i - start, segmentEnd - i)
                         Else
-                            lText = Me.GetRawText(i, [sub])
+                            lText = Me.GetRawText(i, segmentEnd)
                         End If
 
                         MyBase.CreateSurroundingData(curArea.Type, lText, curArea, i, surrData)
-                        i = [sub]
+                        i = segmentEnd
                     Else
 
                         'end position until end of area
-                        Dim [sub] As Integer = Math.Min([end], curArea.EndPosition)
+                        Dim segmentEnd As Integer = Math.Min(rangeEnd, curArea.EndPosition)
 
                         Dim lText As String
                         If bStrictlySplitPRangeAtEnd Then
-                            lText = rngText.Substring(i - start, [sub] - i)
+                            lText = rngText.Substring(i - start, segmentEnd - i)
                         Else
-                            lText = Me.GetRawText(i, [sub])
+                            lText = Me.GetRawText(i, segmentEnd)
                         End If
 
                         MyBase.CreateSurroundingData(curArea.Type, lText, curArea, i, surrData)
-                        i = [sub]
+                        i = segmentEnd
                     End If
                 ElseIf oSiblingArea IsNot Nothing Then
 
                     'create new BasicArea which is not handled by us
                     'end position until start of sibling.start
-                    Dim [sub] As Integer = Math.Min([end], oSiblingArea.StartPosition)
+                    Dim segmentEnd As Integer = Math.Min(rangeEnd, oSiblingArea.StartPosition)
 
                     Dim lText As String
                     If bStrictlySplitPRangeAtEnd Then
-                        lText = rngText.Substring(i - start, [sub] - i)
+                        lText = rngText.Substring(i - start, segmentEnd - i)
                     Else
-                        lText = Me.GetRawText(i, [sub])
+                        lText = Me.GetRawText(i, segmentEnd)
                     End If
 
                     ' No area covers i but another area starts later, so the text up to that
                     ' start becomes plain text, capped at the range end.
                     MyBase.CreateSurroundingData(TalleRia.Interop.SmIaInternalTI.SurroundingType.inText, lText, Nothing, i, surrData)
-                    i = [sub]
+                    i = segmentEnd
                 Else
 
                     ' With neither an area at i nor one ahead, the rest of the range becomes
                     ' one plain-text entry and the walk ends.
                     Dim lText As String
                     If bStrictlySplitPRangeAtEnd Then
-                        lText = rngText.Substring(i - start, [end] - i)
+                        lText = rngText.Substring(i - start, rangeEnd - i)
                     Else
-                        lText = Me.GetRawText(i, [end])
+                        lText = Me.GetRawText(i, rangeEnd)
                     End If
 
                     MyBase.CreateSurroundingData(TalleRia.Interop.SmIaInternalTI.SurroundingType.inText, lText, Nothing, i, surrData)
@@ -2469,7 +2469,7 @@ Partial Public Class WordDocument
     ''' ignoring the error when it already exists, and then sets its value, so an assignment
     ''' creates or updates it; an error in that final set is not caught.
     ''' </summary>
-    Default Friend Property [DocProperty](ByVal sName As String) As String
+    Default Friend Property DocProperty(ByVal sName As String) As String
         Get
             Log(SmIaErrorLevel.Info, "GetDocProperty")
             Try
