@@ -2473,7 +2473,7 @@ Partial Public Class WordDocument
         Get
             Log(SmIaErrorLevel.Info, "GetDocProperty")
             Try
-                Return SmIaWordDocumentProperty.get_Value(SmIaWordDocumentProperties.Item(sName, Me.WordDoc.CustomDocumentProperties))
+                Return SmIaWordDocumentProperty.Value(SmIaWordDocumentProperties.Item(sName, Me.WordDoc.CustomDocumentProperties))
             Catch ex As Exception
             End Try
             Return ""
@@ -2486,7 +2486,7 @@ Partial Public Class WordDocument
 
             End Try
 
-            SmIaWordDocumentProperty.set_Value(SmIaWordDocumentProperties.Item(sName, Me.WordDoc.CustomDocumentProperties), Value)
+            SmIaWordDocumentProperty.Value(SmIaWordDocumentProperties.Item(sName, Me.WordDoc.CustomDocumentProperties)) = Value
 
         End Set
     End Property

@@ -49,25 +49,20 @@ Public Class SmIaWordDocumentProperty
 	End Sub
 
 
-	''' <summary>Retrieves the value of the document property.</summary>
+	''' <summary>The value of the document property.</summary>
 	''' <param name="docProp">The document property item (may not be null).</param>
-	''' <returns>The value of the document property.</returns>
-	<System.Runtime.CompilerServices.SpecialName()>
-	Public Shared Function [get_Value](ByVal docProp As Object) As String
-		' A non-string value such as a number or date comes back through ToString, and so in
-		' the current culture's format; a Nothing value throws at ToString.
-		Return docProp.GetType().InvokeMember("Value", System.Reflection.BindingFlags.GetProperty, Nothing, docProp, New Object() {}).ToString()
-	End Function
-
-	''' <summary>Sets the value of the property.</summary>
-	''' <param name="docProp">The document property item (may not be null).</param>
-	''' <param name="Value">The value of the property.</param>
-	<System.Runtime.CompilerServices.SpecialName()>
-	Public Shared Sub [set_Value](ByVal docProp As Object, ByVal Value As String)
-		' The value is always passed as a String, whatever type the property was declared
-		' with.
-		docProp.GetType().InvokeMember("Value", System.Reflection.BindingFlags.SetProperty, Nothing, docProp, New Object() {Value})
-	End Sub
+	Public Shared Property Value(ByVal docProp As Object) As String
+		Get
+			' A non-string value such as a number or date comes back through ToString, and so in
+			' the current culture's format; a Nothing value throws at ToString.
+			Return docProp.GetType().InvokeMember("Value", System.Reflection.BindingFlags.GetProperty, Nothing, docProp, New Object() {}).ToString()
+		End Get
+		Set(ByVal value As String)
+			' The value is always passed as a String, whatever type the property was declared
+			' with.
+			docProp.GetType().InvokeMember("Value", System.Reflection.BindingFlags.SetProperty, Nothing, docProp, New Object() {value})
+		End Set
+	End Property
 
 
 	''' <summary>Deletes the property.</summary>
