@@ -375,12 +375,12 @@ Public Class WordAreaEnumerator
   Public Function MoveNext() As Boolean Implements System.Collections.IEnumerator.MoveNext
     SmIaWordDocumentLog.MethodTrace("AreaEnumerator", "MoveNext", "xxx")
 
-    Dim oNextRangeFound As Boolean
+    Dim bBookmarkFound As Boolean
     Dim oCandidateBookmark As Bookmark
 
     Do
-      oNextRangeFound = NextBookmark()
-      If Not oNextRangeFound Then
+      bBookmarkFound = NextBookmark()
+      If Not bBookmarkFound Then
         Return False
       End If
 

@@ -249,15 +249,15 @@ Partial Public MustInherit Class WordArea
             End If
             ' Parse once per assigned name; later calls reuse the cached pieces.
             If Not m_bSplitted Then
-                Dim aTMP() As String = m_sBookmarkName.Split(New Char() {c_sDelimiter})
+                Dim aPieces() As String = m_sBookmarkName.Split(New Char() {c_sDelimiter})
                 ' Exactly four pieces with the fixed prefix are required: "IA_DA_7_12" parses,
                 ' while "IA_DA_7" (three pieces) or "XX_DA_7_12" does not and leaves the
                 ' pieces untouched.
-                If (aTMP(0) = c_sInteractiveBookmarkPrefix) And _
-                   (aTMP.GetLength(0) = 4) Then
-                    m_sType = aTMP(1)
-                    m_sDocID = aTMP(2)
-                    m_sAreaID = aTMP(3)
+                If (aPieces(0) = c_sInteractiveBookmarkPrefix) And _
+                   (aPieces.GetLength(0) = 4) Then
+                    m_sType = aPieces(1)
+                    m_sDocID = aPieces(2)
+                    m_sAreaID = aPieces(3)
                     m_bSplitted = True
                 Else
                     Return False
@@ -614,11 +614,11 @@ Partial Public MustInherit Class WordArea
         ' ... to produce
         '     <MSD ... >   </MSD>
         ' in the raw xml data for empty fields
-        Dim t As Boolean = True
+        Dim bResetHighlight As Boolean = True
         ' A highlight color of -1 turns off the highlight reset below; any other value gives
         ' each inserted space the automatic highlight color.
         If CType(Me.IaDoc, SmIaTextDocumentBase).VisualisationGuard.AutotextHighlightColor = -1 Then
-            t = False
+            bResetHighlight = False
         End If
         If bBefore Then
             ' InsertBefore widens oRng to include the new space, so the range now starts at
@@ -627,7 +627,7 @@ Partial Public MustInherit Class WordArea
             ' Clears Hidden on the whole widened range, the area's own text included, not only
             ' on the new space.
             oRng.Font.Hidden = 0
-            If (t) Then
+            If (bResetHighlight) Then
                 ' Only the first character, the inserted space, has its highlight reset.
                 IaDoc.GetRange(oRng.Start, oRng.Start + 1).HighlightColorIndex = MsWord.WdColorIndex.wdAuto
             End If
@@ -637,7 +637,7 @@ Partial Public MustInherit Class WordArea
             ' InsertAfter likewise widens the range so it ends with the new space.
             oRng.InsertAfter(" ")
             oRng.Font.Hidden = 0
-            If (t) Then
+            If (bResetHighlight) Then
                 ' Resets the highlight of the last character only, the trailing space.
                 IaDoc.GetRange(oRng.End - 1, oRng.End).HighlightColorIndex = MsWord.WdColorIndex.wdAuto
             End If
@@ -885,10 +885,10 @@ Partial Public MustInherit Class WordArea
         If (lLen <> 1) Then
             Return False
         End If
-        Dim lTemp As Integer = Asc(sTest)
+        Dim lCharCode As Integer = Asc(sTest)
         ' True unless the character is a space, 11 (manual line break), 13 (paragraph mark) or
         ' 9 (tab); "a" gives True, Chr(13) gives False.
-        Return ((sTest <> " ") AndAlso (lTemp <> 11) AndAlso (lTemp <> 13) AndAlso (lTemp <> 9))
+        Return ((sTest <> " ") AndAlso (lCharCode <> 11) AndAlso (lCharCode <> 13) AndAlso (lCharCode <> 9))
     End Function
 
     '''****************************************************************************

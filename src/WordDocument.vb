@@ -135,7 +135,7 @@ Partial Public Class WordDocument
             Dim oWordDoc As Microsoft.Office.Interop.Word.Document = CType(aWordDoc, Microsoft.Office.Interop.Word.Document)
 
             Dim addin As Microsoft.Office.Core.COMAddIn = Nothing
-            Dim addinName2 As String = "TalleRia.InterActive.VSTOAddin"
+            Dim vstoAddinName As String = "TalleRia.InterActive.VSTOAddin"
             Dim addinObject As Object = Nothing
             Dim bIsVsto As Boolean = False
 
@@ -143,9 +143,9 @@ Partial Public Class WordDocument
                 ' aWordDoc is typed Object, so Application and COMAddIns are resolved
                 ' late-bound; COMAddIns.Item throws when no add-in with that name is
                 ' registered, which sends control to the Catch below.
-                addin = CType(aWordDoc.Application.COMAddIns.Item(WordHelper.ToObj(addinName2)), Microsoft.Office.Core.COMAddIn)
+                addin = CType(aWordDoc.Application.COMAddIns.Item(WordHelper.ToObj(vstoAddinName)), Microsoft.Office.Core.COMAddIn)
                 addin.Connect = True
-                SmIaWordDocumentLog.Trace("WordDocument", "CreateDocument", "VSTO Addin loaded: " & addinName2, SmIaErrorLevel.Info)
+                SmIaWordDocumentLog.Trace("WordDocument", "CreateDocument", "VSTO Addin loaded: " & vstoAddinName, SmIaErrorLevel.Info)
             Catch ex As Exception
                 SmIaWordDocumentLog.Trace("WordDocument", "CreateDocument", "No VSTO Addin initialized from Integration yet.", SmIaErrorLevel.Info)
                 ' InitAddinIfNeeded returns Nothing in non-isolated mode or when the
@@ -1360,8 +1360,8 @@ Partial Public Class WordDocument
             If Not includeSplitPosition Then
                 splitPos += 1
             End If
-            Dim tmp As IDeletionInfo
-            Return SplitArea(splitPos, tmp)
+            Dim deletionInfo As IDeletionInfo
+            Return SplitArea(splitPos, deletionInfo)
         Catch ex As Exception
             Log(SmIaErrorLevel.Error, "Exception thrown in SplitArea: " & ex.ToString)
             Throw
@@ -1491,17 +1491,17 @@ Partial Public Class WordDocument
                     oRng.MoveStart(Microsoft.Office.Interop.Word.WdUnits.wdWord, -1)
                 End If
             Else
-                Dim l As Integer
-                l = 0
+                Dim iSectionStart As Integer
+                iSectionStart = 0
 
                 Try
                     ' If the section cannot be read, the backward search starts at position 0,
                     ' the beginning of the document.
-                    l = Me.SelectionRange.Sections.First.Range.Start
+                    iSectionStart = Me.SelectionRange.Sections.First.Range.Start
                 Catch ex As Exception
                 End Try
 
-                oRng.Start = l
+                oRng.Start = iSectionStart
                 oRng.End = Me.SelectionRange.Start
 
                 If Not bIsSelection Then
@@ -1657,16 +1657,16 @@ Partial Public Class WordDocument
             'We give it pos as a start...
             oRng = jp.Range
             oRng = GetRange(pos, endPos)
-            Dim len As Integer = 0
+            Dim iRangeTextLength As Integer = 0
             If (Not (oRng.Text Is Nothing)) Then
-                len = oRng.Text.Length
+                iRangeTextLength = oRng.Text.Length
             End If
-            If (len > 0) Then
+            If (iRangeTextLength > 0) Then
                 ' Area 100–120, pos 105: the range 105–120 holds 15 characters. Text of 10
                 ' characters moves the end by -5 to 115, which reaches neither end and gives a
                 ' middle entry; text of 15 characters keeps the end at 120 and gives an end
                 ' segment.
-                oRng.MoveEnd(Microsoft.Office.Interop.Word.WdUnits.wdCharacter, text.Length - len)
+                oRng.MoveEnd(Microsoft.Office.Interop.Word.WdUnits.wdCharacter, text.Length - iRangeTextLength)
                 If (pos = startPos) And (oRng.End <> endPos) Then
                     MyBase.SegmentJumppointStart(text, area, data)
                 ElseIf (pos <> startPos) And (oRng.End = endPos) Then
@@ -1725,11 +1725,11 @@ Partial Public Class WordDocument
             oRngRight.Collapse(Microsoft.Office.Interop.Word.WdCollapseDirection.wdCollapseEnd)
             oRngRight.MoveEnd(Microsoft.Office.Interop.Word.WdUnits.wdWord, maxWordsAfter)
 
-            Dim End1 As Integer = oRngRight.End
+            Dim iRightEnd As Integer = oRngRight.End
 
             ' The main story ends with a paragraph mark; when the range reaches it, the mark
             ' is cut off so it does not appear in the right-hand entries.
-            If (End1 = mWordDoc.Range().End) Then
+            If (iRightEnd = mWordDoc.Range().End) Then
                 oRngRight.MoveEnd(Microsoft.Office.Interop.Word.WdUnits.wdCharacter, -1)
             End If
 
@@ -2246,10 +2246,10 @@ Partial Public Class WordDocument
         Log(SmIaErrorLevel.Info, "GetRangeSurroundings(); moving to end of oRangeAfter")
         oRngAfter.MoveEnd(Microsoft.Office.Interop.Word.WdUnits.wdWord, maxWordsAfter)
 
-        Dim End1 As Integer = oRngAfter.End
+        Dim iAfterEnd As Integer = oRngAfter.End
         ' Reaching the document end means the range includes the final paragraph mark, which
         ' is cut off.
-        If (End1 = Me.WordDoc.Range().End) Then
+        If (iAfterEnd = Me.WordDoc.Range().End) Then
             Log(SmIaErrorLevel.Info, "GetRangeSurroundings(); cut off paragraph")
             oRngAfter.MoveEnd(Microsoft.Office.Interop.Word.WdUnits.wdCharacter, -1)
         End If
@@ -2652,10 +2652,10 @@ Partial Public Class WordDocument
         rngStory.Find.MatchSoundsLike = False
         rngStory.Find.MatchAllWordForms = False
 
-        Dim d As Object = Microsoft.Office.Interop.Word.WdReplace.wdReplaceAll
-        Dim x As Object = System.Type.Missing
+        Dim oReplaceAll As Object = Microsoft.Office.Interop.Word.WdReplace.wdReplaceAll
+        Dim oMissing As Object = System.Type.Missing
 
-        rngStory.Find.Execute(x, x, x, x, x, x, x, x, x, x, d, x, x, x, x)
+        rngStory.Find.Execute(oMissing, oMissing, oMissing, oMissing, oMissing, oMissing, oMissing, oMissing, oMissing, oMissing, oReplaceAll, oMissing, oMissing, oMissing, oMissing)
     End Sub
 
     ''' <summary>
@@ -2932,13 +2932,13 @@ Partial Public Class WordDocument
             oRng.Collapse(Microsoft.Office.Interop.Word.WdCollapseDirection.wdCollapseStart)
 
             'Only dictation-areas can be active
-            Dim a As IArea = GetCurrentArea(oRng, cursorPosition, AreaType.dictation)
-            If a Is Nothing Then
+            Dim oCurrentArea As IArea = GetCurrentArea(oRng, cursorPosition, AreaType.dictation)
+            If oCurrentArea Is Nothing Then
                 'if no dictation-area found look for complete-sentences
-                a = GetCurrentArea(oRng, cursorPosition, AreaType.All)
+                oCurrentArea = GetCurrentArea(oRng, cursorPosition, AreaType.All)
             End If
 
-            Return a
+            Return oCurrentArea
         Catch ex As Exception
             Log(SmIaErrorLevel.Error, "Exception in GetCurrentArea: " & ex.ToString)
             Throw
@@ -3399,9 +3399,9 @@ Partial Public Class WordDocument
 
             Log(SmIaErrorLevel.Info, "SaveRangeToMemory: " & id)
 
-            Dim a As New HiddenArea(id, bmk, data)
+            Dim oHiddenArea As New HiddenArea(id, bmk, data)
 
-            m_oHiddenAreas.Add(id, a)
+            m_oHiddenAreas.Add(id, oHiddenArea)
         End If
     End Sub
 

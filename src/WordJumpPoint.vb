@@ -96,8 +96,8 @@ Public Class WordJumpPoint
                 End If
             Next
 
-            For Each afterParenth As Integer In oHT.Keys
-                AddCharacterVariable(ChrW(afterParenth), CType(oRng.Parent, WordInterop.Document))
+            For Each iCharacterCode As Integer In oHT.Keys
+                AddCharacterVariable(ChrW(iCharacterCode), CType(oRng.Parent, WordInterop.Document))
             Next
 
         Catch ex As Exception
