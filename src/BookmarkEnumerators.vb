@@ -265,7 +265,7 @@ Public Class WordAreaEnumerator
     Else
       ' FurtherOptions carries a Word Range. It is duplicated so that the widening below does
       ' not change the caller's range.
-      newRange = CType(CType(oFilterOptions.FurtherOptions, Object), Microsoft.Office.Interop.Word.Range).Duplicate
+      newRange = CType(oFilterOptions.FurtherOptions, Microsoft.Office.Interop.Word.Range).Duplicate
 
       m_oFilterRanges.Add(newRange)
     End If
@@ -358,7 +358,7 @@ Public Class WordAreaEnumerator
       SmIaWordDocumentLog.MethodTrace("AreaEnumerator", "Current", "xxx")
       If (m_oCurArea Is Nothing) Then
         SmIaWordDocumentLog.Trace("SmIaWordDocument", "Current", _
-          String.Format("returns nothing"), SmIaErrorLevel.Error)
+          "returns nothing", SmIaErrorLevel.Error)
       Else
         SmIaWordDocumentLog.Trace("SmIaWordDocument", "Current", _
           String.Format("returns {0}", m_oCurArea.BookmarkName), SmIaErrorLevel.Debug)

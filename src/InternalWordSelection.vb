@@ -77,7 +77,7 @@ Public Class InternalWordSelection
 				Dim range As O.Range = m_doc.SelectionRange
 				' A move of either endpoint counts as a change; for example, a stored span of
 				' 10:15 against a live span of 10:18 returns True.
-				Return ((Me.m_oStoredSelectionRange.Start <> range.Start) OrElse (Not (Me.m_oStoredSelectionRange.End = range.End)))
+				Return ((Me.m_oStoredSelectionRange.Start <> range.Start) OrElse (Me.m_oStoredSelectionRange.End <> range.End))
 			End If
 		Catch e As Exception
 			SmIaWordDocumentLog.Trace("InternalWordSelection", "HasSelectionChanged", e.ToString, SmIaErrorLevel.Exception)

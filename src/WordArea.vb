@@ -233,7 +233,7 @@ Partial Public MustInherit Class WordArea
         Private Sub ScanForInvalidCharacters(ByVal sString As String)
             ' IndexOfAny gives -1 when none of the characters occurs, so any result above -1
             ' means a delimiter was found.
-            If Not (sString.IndexOfAny(c_sInvalidCharacters.ToCharArray()) <= -1) Then
+            If sString.IndexOfAny(c_sInvalidCharacters.ToCharArray()) > -1 Then
                 Throw New ArgumentException("Invalid character in Bookmarkname")
             End If
         End Sub

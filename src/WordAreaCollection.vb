@@ -34,8 +34,7 @@ Public Class WordAreaCollection
     Public Overrides Function GetSlave(ByVal options As AreaCollection.AreaFilterOptions) As AreaCollection
         SmIaWordDocumentLog.MethodTrace("WordAreaCollection", "GetSlave")
 
-        Dim xRet As WordAreaCollection = Nothing
-        xRet = CType(New WordFactory().NewAreaCollection(Me.Document), WordAreaCollection)
+        Dim xRet As WordAreaCollection = CType(New WordFactory().NewAreaCollection(Me.Document), WordAreaCollection)
         xRet.FilterOptions = options
 
         xRet.areaList = Me.areaList

@@ -266,8 +266,7 @@ Partial Public Class WordAutotextArea
                     If oControlledRange IsNot Nothing Then
                         ' Collapse at end of range!
                         Dim oUnhighlightedRange As Microsoft.Office.Interop.Word.Range = oControlledRange.Range.Duplicate()
-                        Dim wdc As Object = Microsoft.Office.Interop.Word.WdCollapseDirection.wdCollapseEnd
-                        oUnhighlightedRange.Collapse(wdc)
+                        oUnhighlightedRange.Collapse(Microsoft.Office.Interop.Word.WdCollapseDirection.wdCollapseEnd)
                         ' Remove highlight at end of document
                         oUnhighlightedRange.HighlightColorIndex = Microsoft.Office.Interop.Word.WdColorIndex.wdAuto
                     End If

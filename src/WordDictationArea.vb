@@ -221,12 +221,8 @@ Public Class WordDictationArea
                 iAreaIndex += 1
             Next oSegment
 
-            Dim pSplitInfo As ISplitInfo
-
             ' split the area off
-            pSplitInfo = New SmIaSplitInfo(Id, UpdateArea(), arrSplitPositions)
-
-            Return pSplitInfo
+            Return New SmIaSplitInfo(Id, UpdateArea(), arrSplitPositions)
 
         End If
     End Function
@@ -263,12 +259,11 @@ Public Class WordDictationArea
     Function UpdateArea() As Integer()
         Log(SmIaErrorLevel.Debug, "UpdateArea")
 
-        Dim seg As New IAValidSegment()
-        Dim oSegs As New Collection()
+        Dim seg As IAValidSegment
         Dim piRes As Integer()
 
         ' get all ranges/segments that should be valid (no transitions)
-        oSegs = GetRangesBetweenIASAs()
+        Dim oSegs As Collection = GetRangesBetweenIASAs()
 
         Dim bFirstOne As Boolean = True
 
@@ -349,7 +344,7 @@ Public Class WordDictationArea
         End If
 
         ' find all areas
-        Dim oAreas As WordAreaCollection = IaDoc.GetAreas(Range, CType(&H7FFFFFFF, AreaType), True)
+        Dim oAreas As WordAreaCollection = IaDoc.GetAreas(Range, AreaType.All, True)
         For Each oArea As WordArea In oAreas
             AddSplitArea(oWrdAreaBorders, oArea.Range.Start, oArea.Range.End)
         Next oArea

@@ -693,7 +693,7 @@ Partial Public Class WordDocument
             Return newArea
         End If
 
-        If bmkName.Type = AreaType.dictation Then
+        If bmkName.Type = AreaType.Dictation Then
             newArea.Delete(False)
             Return Nothing
         End If
@@ -1384,7 +1384,7 @@ Partial Public Class WordDocument
             Dim oRng As Microsoft.Office.Interop.Word.Range = WordHelper.PosToRange(Me, pos)
 
             Dim curPos As CursorPosition
-            Dim oArea As WordDictationArea = CType(Me.GetCurrentArea(oRng, curPos, AreaType.dictation), WordDictationArea)
+            Dim oArea As WordDictationArea = CType(Me.GetCurrentArea(oRng, curPos, AreaType.Dictation), WordDictationArea)
 
             If oArea IsNot Nothing Then
                 Return oArea.DoSplit(oRng)
@@ -1411,7 +1411,7 @@ Partial Public Class WordDocument
 
         Dim oRng As Microsoft.Office.Interop.Word.Range = WordHelper.PosToRange(Me, pos)
 
-        Dim col As WordAreaCollection = Me.GetAreas(oRng, AreaType.dictation, False)
+        Dim col As WordAreaCollection = Me.GetAreas(oRng, AreaType.Dictation, False)
         Dim oFirstArea As WordDictationArea
         Dim oLastArea As WordDictationArea
         For Each oDictArea As WordDictationArea In col
@@ -1573,7 +1573,7 @@ Partial Public Class WordDocument
                 WordArea.KeepTextOfNewAreas = True
                 ' The range is the duplicate captured before any split, so it still covers
                 ' exactly the original selection; the id comes from the base counter.
-                hybridArea = CType(Me.GetFactory().NewArea(MyBase.GetNextAreaId(), AreaType.userdefinedhybridarea, Me, oSelRange), WordHybridArea)
+                hybridArea = CType(Me.GetFactory().NewArea(MyBase.GetNextAreaId(), AreaType.UserDefinedHybridArea, Me, oSelRange), WordHybridArea)
                 Me.areaCollection.Add(hybridArea)
             Finally
                 WordArea.KeepTextOfNewAreas = False
@@ -1593,14 +1593,14 @@ Partial Public Class WordDocument
             ' 50–120 over dictation areas 40–60 and 100–130 splits the first at 50 and the
             ' second at 120.
             If Not identical Then
-                If Not startArea Is Nothing AndAlso startArea.Type = AreaType.dictation Then
+                If Not startArea Is Nothing AndAlso startArea.Type = AreaType.Dictation Then
                     leftSplitInfo = Me.SimpleAreaSplit(startArea, selStart)
                 End If
-                If Not endArea Is Nothing AndAlso endArea.Type = AreaType.dictation Then
+                If Not endArea Is Nothing AndAlso endArea.Type = AreaType.Dictation Then
                     rightSplitInfo = Me.SimpleAreaSplit(endArea, selEnd)
                 End If
             Else
-                If Not startArea Is Nothing AndAlso startArea.Type = AreaType.dictation Then
+                If Not startArea Is Nothing AndAlso startArea.Type = AreaType.Dictation Then
                     leftSplitInfo = Me.SimpleAreaSplit(startArea, selStart, selEnd)
                 End If
             End If
@@ -1650,8 +1650,8 @@ Partial Public Class WordDocument
 
             Dim jp As WordJumpPoint = CType(area, WordJumpPoint)
 
-            Dim startPos As Integer = CType(jp, WordArea).StartPosition
-            Dim endPos As Integer = CType(jp, WordArea).EndPosition
+            Dim startPos As Integer = jp.StartPosition
+            Dim endPos As Integer = jp.EndPosition
             Dim oRng As Microsoft.Office.Interop.Word.Range
 
             'We give it pos as a start...
@@ -1718,8 +1718,7 @@ Partial Public Class WordDocument
             oRngLeft.Collapse(Microsoft.Office.Interop.Word.WdCollapseDirection.wdCollapseStart)
             ' MoveStart with a negative count moves backwards by words, so 5 words before
             ' becomes -5.
-            Dim maxWordsBeforeNeg As Integer = 0 - maxWordsBefore
-            oRngLeft.MoveStart(Microsoft.Office.Interop.Word.WdUnits.wdWord, maxWordsBeforeNeg)
+            oRngLeft.MoveStart(Microsoft.Office.Interop.Word.WdUnits.wdWord, -maxWordsBefore)
             leftData = BuildSurroundingAreaStruct(oRngLeft)
 
             oRngRight.Collapse(Microsoft.Office.Interop.Word.WdCollapseDirection.wdCollapseEnd)
@@ -2932,7 +2931,7 @@ Partial Public Class WordDocument
             oRng.Collapse(Microsoft.Office.Interop.Word.WdCollapseDirection.wdCollapseStart)
 
             'Only dictation-areas can be active
-            Dim oCurrentArea As IArea = GetCurrentArea(oRng, cursorPosition, AreaType.dictation)
+            Dim oCurrentArea As IArea = GetCurrentArea(oRng, cursorPosition, AreaType.Dictation)
             If oCurrentArea Is Nothing Then
                 'if no dictation-area found look for complete-sentences
                 oCurrentArea = GetCurrentArea(oRng, cursorPosition, AreaType.All)

@@ -29,9 +29,9 @@ Friend Class WordFactory
 				Case AreaType.Autotext ' plain autotext
 					oArea = New WordAutotextArea
 					DirectCast(oArea, WordAutotextArea).SpeechRelated = False
-				Case AreaType.Bitmaparea
+				Case AreaType.BitmapArea
 					oArea = New WordBitmapArea
-				Case AreaType.Hybridarea
+				Case AreaType.HybridArea
 					oArea = New WordHybridArea
 				' Any other AreaType throws an IaException naming the type and this factory's
 				' runtime type; the Catch below traces it and rethrows.

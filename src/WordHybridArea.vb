@@ -1,4 +1,4 @@
-' Word area class for hybrid areas. It reports AreaType.Hybridarea, inherits all other behaviour
+' Word area class for hybrid areas. It reports AreaType.HybridArea, inherits all other behaviour
 ' from WordArea, and its private Log tags each entry with the area's bookmark name.
 Imports TalleRia.InterActive.Editor.TextInterface
 Imports TalleRia.InterActive.Internal
@@ -13,12 +13,12 @@ Public Class WordHybridArea
 	End Sub
 
 	''' <summary>
-	''' WordFactory creates this class for AreaType.Hybridarea, which matches the value returned
+	''' WordFactory creates this class for AreaType.HybridArea, which matches the value returned
 	''' here.
 	''' </summary>
 	Public Overrides ReadOnly Property Type() As TalleRia.InterActive.Editor.TextInterface.AreaType
 		Get
-			Return AreaType.Hybridarea
+			Return AreaType.HybridArea
 		End Get
 	End Property
 

@@ -15,7 +15,7 @@ Public Class WordVisualisationGuard
     Public Sub New()
         ' Default colour index that WordAutotextArea.Highlight casts to a Word highlight
         ' colour.
-        AutotextHighlightColor = 11
+        AutotextHighlightColor = Microsoft.Office.Interop.Word.WdColorIndex.wdGreen
     End Sub
 
 
